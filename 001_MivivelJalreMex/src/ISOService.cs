@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using Mivivel.Iso.Xml;
-using Mivivel.Iso.Xml.BasicComponents;
+using static Mivivel.Iso.Xml.BasicComponents;
 using Mivivel.General;
 using log4net;
 

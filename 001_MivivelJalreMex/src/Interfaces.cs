@@ -1,4 +1,4 @@
-using Mivivel.Iso.Xml.BasicComponents;
+using static Mivivel.Iso.Xml.BasicComponents;
 using System.Collections.Generic;
 
 namespace Mivivel.JalreMex

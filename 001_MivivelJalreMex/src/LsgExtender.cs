@@ -4,7 +4,7 @@ using System.Linq;
 using Mivivel.General;
 using log4net;
 using Mivivel.Iso.Xml;
-using Mivivel.Iso.Xml.BasicComponents;
+using static Mivivel.Iso.Xml.BasicComponents;
 
 namespace Mivivel.JalreMex
 {

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.IO;
-using Mivivel.Iso.Xml.BasicComponents;
+using static Mivivel.Iso.Xml.BasicComponents;
 using Mivivel.General;
 using log4net;
 

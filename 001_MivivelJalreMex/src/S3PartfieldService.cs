@@ -1,5 +1,5 @@
 using Mivivel.Iso;
-using Mivivel.Iso.Xml.BasicComponents;
+using static Mivivel.Iso.Xml.BasicComponents;
 using Mivivel.JalreMex;
 using log4net;
 

@@ -5,7 +5,7 @@
 using System;
 using System.IO;
 using System.Collections.Generic;
-using Mivivel.Iso.Xml.BasicComponents;
+using static Mivivel.Iso.Xml.BasicComponents;
 using Mivivel.Iso.Xml;
 using System.Text;
 

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Mivivel.Iso.Xml.BasicComponents;
+using static Mivivel.Iso.Xml.BasicComponents;
 using Mivivel.Iso2;
 using Mivivel.General.VB6Interface;
 using Mivivel.Iso.BinFile;

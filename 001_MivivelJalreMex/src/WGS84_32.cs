@@ -1,5 +1,4 @@
 using System.Runtime.InteropServices;
-using Raw2XML = Mivivel.Iso.Raw2XML;
 
 namespace Mivivel.JalreMex
 {

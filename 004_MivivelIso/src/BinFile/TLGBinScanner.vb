@@ -93,7 +93,7 @@ Public Class TLGBinScanner
     ''' A new PTN is made on every call, so each kept extreme holds its own object and is not
     ''' overwritten by later records.
     ''' </summary>
-    Private Sub m_Assign(ByRef ptnDst As PTN, ByVal tlgSrc As Mivivel.Iso.TLGBinReader.TLG_Struct)
+    Private Sub m_Assign(ByRef ptnDst As PTN, ByVal tlgSrc As Mivivel.Iso.BinFile.TLGBinReader.TLG_Struct)
         ptnDst = New PTN()
         ' PTN
         With ptnDst

@@ -164,7 +164,7 @@ End Class
         ' UTF8Encoding built without arguments writes no byte-order mark, so the decoded string
         ' starts directly with the XML declaration.
         Dim objStreamWriter As New StreamWriter(memStream, New Text.UTF8Encoding)
-        Dim xmlSerializer As New Xml.Serialization.XmlSerializer(oObjectToSerialize.GetType)
+        Dim xmlSerializer As New System.Xml.Serialization.XmlSerializer(oObjectToSerialize.GetType)
 
         xmlSerializer.Serialize(objStreamWriter, oObjectToSerialize)
 
@@ -179,7 +179,7 @@ End Class
     'DeSerialize an Object from XML-String
     Public Shared Function DeSerialize(ByVal sXMLStringToDeSerialize As String, ByVal tType As Type) As Object
         Dim tempStringReader As New System.IO.StringReader(sXMLStringToDeSerialize)
-        Dim xmlSerializer As New Xml.Serialization.XmlSerializer(tType)
+        Dim xmlSerializer As New System.Xml.Serialization.XmlSerializer(tType)
         ' tType must match the root element of the XML string.
         Return xmlSerializer.Deserialize(tempStringReader)
     End Function

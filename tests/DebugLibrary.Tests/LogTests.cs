@@ -1,0 +1,63 @@
+using System;
+using System.IO;
+using System.Text;
+using DebugLibrary;
+using DebugLibrary.Logfile;
+using DebugLibrary.Logfile.Data;
+using Xunit;
+
+namespace DebugLibrary.Tests
+{
+    public class LogTests
+    {
+        private static string NewFolder()
+        {
+            string dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(dir);
+            return dir;
+        }
+
+        [Fact]
+        public void LogEntriesWriteAndReloadTheirJsonFile()
+        {
+            string dir = NewFolder();
+            var log = new LogEntries(dir, "report.json");
+            Assert.Empty(log.Entries);
+            log.Entries.Add(new LogEntry { Fehlerbezeichnung = "Weekly Report", Produktname = "Konverter", Status = Bearbeitungsstatus.Versendet });
+            log.Write();
+
+            var reloaded = new LogEntries(dir + "/", "report.json");
+            Assert.Single(reloaded.Entries);
+            Assert.Equal("Weekly Report", reloaded.Entries[0].Fehlerbezeichnung);
+            Assert.Equal(Bearbeitungsstatus.Versendet, reloaded.Entries[0].Status);
+        }
+
+        [Fact]
+        public void MalformedLogFileStartsAnEmptyList()
+        {
+            string dir = NewFolder();
+            File.WriteAllText(Path.Combine(dir, "Errorlog.json"), "{ not json");
+            Assert.Empty(new LogEntries(dir, null).Entries);
+        }
+
+        [Fact]
+        public void AlternativeLoginIsReadFromItsCodedFile()
+        {
+            string file = Path.Combine(NewFolder(), "AltCred.txt");
+            const string key = "@";
+            File.WriteAllLines(file, new[] { XOREncode.XORcoding("reporter@example.test", key), XOREncode.XORcoding("secret", key) }, Encoding.GetEncoding("windows-1252"));
+            AlterCred.SetFileName(file);
+            AlterCred.SetKey(key);
+
+            string user = "default", password = "default";
+            AlterCred.GetAlterCredentials(ref user, ref password);
+            Assert.Equal("reporter@example.test", user);
+            Assert.Equal("secret", password);
+
+            AlterCred.SetFileName(file + ".missing");
+            user = "default";
+            AlterCred.GetAlterCredentials(ref user, ref password);
+            Assert.Equal("default", user);
+        }
+    }
+}
