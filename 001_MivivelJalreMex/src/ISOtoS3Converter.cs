@@ -184,7 +184,7 @@ namespace Mivivel.JalreMex
                         // built from the field, tells these files apart.
                         tsk.TaskID = "TSK9999";
                         tsk.TaskDesignator = "Autocreated";
-                        tsk.TaskStatus = TSKG.Value1;
+                        tsk.TaskStatus = TSKG.Initial;
                         tsk.PartfieldIdRef = pfdX.PartfieldID;
                         if (!string.IsNullOrEmpty(pfdX.FarmIdRef))
                         {
@@ -722,7 +722,7 @@ namespace Mivivel.JalreMex
             foreach (PLN xPln in tmppfd.Polygon)
             {
                 //Search FieldBoundary
-                if (tmppfd.Polygon[0].PolygonType == PLNA.Value1)
+                if (tmppfd.Polygon[0].PolygonType == PLNA.Partfield)
                 {
                     #region write field boundaries
                     if (tmppfd.Polygon[0].Linestring == null) return cntNodesWritten;
@@ -746,7 +746,7 @@ namespace Mivivel.JalreMex
                             linestring = ISOService.InterpolateLinestringPoints(linestring, distanceMax_M);
                         }
 
-                        if (linestring.LinestringType == LSGA.Value1)
+                        if (linestring.LinestringType == LSGA.PolygonExterior)
                         {
                             //field boundaries
                             if (linestring.Point != null)
@@ -788,7 +788,7 @@ namespace Mivivel.JalreMex
                                 }
                             }
                         }
-                        else if (linestring.LinestringType == LSGA.Value2)
+                        else if (linestring.LinestringType == LSGA.PolygonInterior)
                         {
                             //obstacles
                             if (linestring.Point != null)
@@ -838,7 +838,7 @@ namespace Mivivel.JalreMex
                 LSG linestring = tmpPfd.Linestring[i];
 
                 //Guidance line
-                if ((linestring.LinestringType == LSGA.Value5)
+                if ((linestring.LinestringType == LSGA.GuidancePath)
                     && (linestring.Point != null)
                     && (linestring.Point.Count() >= 2))
                 {

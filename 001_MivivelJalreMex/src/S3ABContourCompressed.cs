@@ -75,7 +75,7 @@ namespace Mivivel.JalreMex
         /// </summary>
         public bool AssignTo(PNT targetPoint, ref PNT pnt_LAST)
         {
-            targetPoint.PointType = PNTA.point;
+            targetPoint.PointType = PNTA.other;
             targetPoint.PointNorth = pnt_LAST.PointNorth + Convert.ToDecimal(DeltaLatitude);
             targetPoint.PointEast = pnt_LAST.PointEast + Convert.ToDecimal(DeltaLongitude);
             targetPoint.PointUp = Convert.ToInt32(Altitude);

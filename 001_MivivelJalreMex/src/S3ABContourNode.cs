@@ -14,6 +14,7 @@ namespace Mivivel.JalreMex
     /// </summary>
     class S3ABContourNode : S3Record, IS3ContourRecord
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_CONTOUR;
         #region Fields
 
         System.Byte m_bContourID;
@@ -128,7 +129,7 @@ namespace Mivivel.JalreMex
         public bool AssignTo(Mivivel.Iso.Xml.BasicComponents.PNT targetPoint, ref PNT pnt_LAST)
         {
             //Anpasen der Felder im PNTXml
-            targetPoint.PointType = PNTA.Item2;
+            targetPoint.PointType = PNTA.other;
             targetPoint.PointNorth = System.Convert.ToDecimal(this.Latitude);
             targetPoint.PointEast = System.Convert.ToDecimal(this.Longitude);
             targetPoint.PointUp = System.Convert.ToInt32(this.Altitude);

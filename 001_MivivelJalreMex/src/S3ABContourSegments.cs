@@ -51,7 +51,7 @@ namespace Mivivel.JalreMex
 			for (byte i = 1; i < bNumPoints; i++)
 			{
                 PNT point = new PNT();
-                point.PointType = PNTA.point;
+                point.PointType = PNTA.other;
                 // Offsets are relative to the start point, not to the previous point.
                 point.PointNorth = Convert.ToDecimal(m_dblLatitude0 + br.ReadSingle());
                 point.PointEast = Convert.ToDecimal(m_dblLongitude0 + br.ReadSingle());
@@ -65,7 +65,7 @@ namespace Mivivel.JalreMex
 
         public bool AssignTo(PNT targetPoint, ref PNT pnt_LAST)
         {
-		    targetPoint.PointType = PNTA.point;
+		    targetPoint.PointType = PNTA.other;
             targetPoint.PointNorth = pnt_LAST.PointNorth + Convert.ToDecimal(m_dblLatitude0);
             targetPoint.PointEast = pnt_LAST.PointEast + Convert.ToDecimal(m_dblLongitude0);
             targetPoint.PointUp = Convert.ToInt32(m_fAltitude0);

@@ -16,7 +16,7 @@ namespace Mivivel.JalreMex
 		public CCT CreateCodedComment(byte type)
 		{
 			CCT cc = new CCT();
-			cc.CodedCommentScope = CCTS.default_value;
+			cc.CodedCommentScope = CCTS.point;
 
 			switch (type)
 			{

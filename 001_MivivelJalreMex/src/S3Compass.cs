@@ -9,6 +9,7 @@ namespace Mivivel.JalreMex
     /// </summary>
     class S3Compass : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_COMPASS;
         #region Properties (1)
 
         public Single CompassHeading { get; set; }

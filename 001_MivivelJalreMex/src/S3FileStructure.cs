@@ -358,7 +358,7 @@ namespace Mivivel.JalreMex
                     {
                         if (p.ExtractPositionFlagSprayStatus() == ((byte)eOutbackSprayStatus.WasOn))
                         {
-                            p.SetPositionFlagSprayStatus(eOutbackSprayStatus.BreakFlagSet);
+                            p.SetPositionFlagSprayStatus((byte)eOutbackSprayStatus.BreakFlagSet);
                         }
                     });
                 }
@@ -406,6 +406,11 @@ namespace Mivivel.JalreMex
     /// </summary>
     internal class S3Marker : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_MARKER;
+        // Marker types that only steer line following or the mode; they make no coded comment.
+        public const byte FLAG_MARKER_TYPE_CALCULATE_ME_LINE_FOLLOW_MARKER = 134;
+        public const byte FLAG_MARKER_TYPE_REQUEST_AUTO_MODE = 132;
+        public const byte FLAG_MARKER_TYPE_SET_ME_TO_MANUAL = 133;
         protected byte m_bMarkerType;
         protected double m_dblLatitude;
         protected double m_dblLongitude;
@@ -567,6 +572,7 @@ namespace Mivivel.JalreMex
     /// </summary>
     internal class S3OutbackJobInfoUnicodeExtension1 : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_JOB_INFO_UNICODE_EXTENSION;
         private const byte FIXED_LENGTH = 154;
 
         private string m_sFarmID;
@@ -621,6 +627,7 @@ namespace Mivivel.JalreMex
     /// </summary>
     internal class S3OutbackJobInfoUnicodeExtension2 : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_JOB_INFO_UNICODE_EXTENSION_2;
         private const byte FIXED_LENGTH = 154;
 
         private string m_sMachineID;
@@ -671,6 +678,7 @@ namespace Mivivel.JalreMex
 
     internal class S3OutbackJobNotes : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_OUTBACK_JOB_NOTES;
         private string m_sJobNotes;
 
         public S3OutbackJobNotes()
@@ -726,6 +734,7 @@ namespace Mivivel.JalreMex
 
     internal class S3OutbackSubArea : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_OUTBACK_SUB_AREA;
         /// <summary>
         /// 35 = 4 header bytes + 2 mark numbers + 4-byte float area + 25 text chars.
         /// </summary>

@@ -10,6 +10,7 @@ namespace Mivivel.JalreMex
     /// </summary>
     class S3GPSStatusExtended : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_GPS_STATUS2;
         #region Properties (8)
 
         public System.UInt16 BIN1NavMode { get; set; }

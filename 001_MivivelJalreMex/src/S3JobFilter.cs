@@ -14,6 +14,7 @@ namespace Mivivel.JalreMex
 	/// </summary>
     class S3JobFilter : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_FILTER;
         /// <summary>
         /// 0x4D is 77 bytes: 4 header bytes, a 25-byte client ID, and six 8-byte doubles (4 + 25 +
         /// 48).

@@ -11,6 +11,7 @@ namespace Mivivel.JalreMex
     /// </summary>
     class S3OutbackFileStatistics : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_FILE_STATS;
         const byte FIXED_LENGTH = 120;
         private int m_sApplicationVersionLength = 11;
 

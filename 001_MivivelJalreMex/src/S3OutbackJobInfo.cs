@@ -11,6 +11,7 @@ namespace Mivivel.JalreMex
     /// </summary>
     class S3OutbackJobInfo : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_OUTBACK_JOB_INFO;
         const int JOBID_LENGTH = 5;
         const int DATESTARTED_LENGTH = 15;
         const int DATELASTUPDATED_LENGTH = 15;

@@ -179,7 +179,7 @@ namespace Mivivel.JalreMex
                         pnt.PointNorth = Convert.ToDecimal(marker.Latitude);
                         // Altitude is stored in whole millimetres, so 12.3456 m becomes 12346.
                         pnt.PointUp = Convert.ToInt32(marker.Altitude * 1000);
-                        pnt.PointType = PNTA.Targeted;
+                        pnt.PointType = PNTA.other;
 
                         boundaryPnts.Add(pnt);
 
@@ -191,16 +191,17 @@ namespace Mivivel.JalreMex
                     {
                         LSG fieldLineString = new LSG();
 
-                        // Marker type 130 marks an inner ring and only inner rings take over the
-                        // marker label. Every other start type is treated as the outer boundary.
+                        // Marker type 130 starts an outer boundary (inclusion polygon) and only
+                        // outer boundaries take over the marker label. Every other start type is
+                        // treated as an inner ring (exclusion polygon).
                         if (startMarker.MarkerType == 130)
                         {
                             fieldLineString.LinestringDesignator = startMarker.LabelString;
-                            fieldLineString.LinestringType = LSGA.PolygonInner;
+                            fieldLineString.LinestringType = LSGA.PolygonExterior;
                         }
                         else
                         {
-                            fieldLineString.LinestringType = LSGA.PolygonBoundary;
+                            fieldLineString.LinestringType = LSGA.PolygonInterior;
                         }
                         // Closes the ring by repeating the first point at the end, unless first
                         // and last already have the same position. Altitude is not compared.
@@ -242,15 +243,15 @@ namespace Mivivel.JalreMex
             try
             {
 
-                // Each PolygonInner linestring opens a new group and the outer boundaries after it
-                // join that group. Linestrings in front of the first inner one go into a group
-                // that is never added, so they are lost. For example I,B,B,I,B gives two polygons
-                // of 3 and 2 linestrings.
+                // Each outer boundary opens a new group and the inner rings after it join that
+                // group. Linestrings in front of the first outer one go into a group that is never
+                // added, so they are lost. For example E,I,I,E,I gives two polygons of 3 and 2
+                // linestrings.
                 List<List<LSG>> lsgGroups = new List<List<LSG>>();
                 List<LSG> currentGroup = new List<LSG>();
                 for (int linestringIndex = 0; linestringIndex < boundaryLinestrings.Count; linestringIndex++)
                 {
-                    if (boundaryLinestrings[linestringIndex].LinestringType == LSGA.PolygonInner)
+                    if (boundaryLinestrings[linestringIndex].LinestringType == LSGA.PolygonExterior)
                     {
                         currentGroup = new List<LSG>();
                         lsgGroups.Add(currentGroup);
@@ -267,14 +268,14 @@ namespace Mivivel.JalreMex
                 {
 
                     foundPolygons[foundPolyCount] = new PLN();
-                    foundPolygons[foundPolyCount].PolygonType = PLNA.PolygonBoundary;
+                    foundPolygons[foundPolyCount].PolygonType = PLNA.Partfield;
                     foundPolygons[foundPolyCount].Linestring = new LSG[lsgGroup.Count];
                     int linestringIndex2 = 0;
                     foreach (LSG lsg in lsgGroup)
                     {
-                        if (lsg.LinestringType == LSGA.PolygonInner)
+                        if (lsg.LinestringType == LSGA.PolygonExterior)
                         {
-                            // The polygon name is the operation plus the inner ring's label.
+                            // The polygon name is the operation plus the outer boundary's label.
                             // Without a label it uses the short date of DateLastUpdated, or else
                             // DateStarted, both parsed with the invariant culture. With neither
                             // date the polygon keeps no designator.
@@ -377,7 +378,7 @@ namespace Mivivel.JalreMex
 
                     point.PointDesignator = Mivivel.Iso.IsoLib.TrimToIsoStringLength(marker.LabelString,
                         point.PointDesignatorLength);
-                    point.PointType = PNTA.Targeted;
+                    point.PointType = PNTA.other;
 
                     // A new start marker throws away a start that has no end yet. A further end
                     // after a pair overwrites the end of that pair, and because the same
@@ -416,7 +417,7 @@ namespace Mivivel.JalreMex
                     lsg.Point = new PNT[2];
                     lsg.Point[0] = dict[5];
                     lsg.Point[1] = dict[6];
-                    lsg.LinestringType = LSGA.PolygonCenter;
+                    lsg.LinestringType = LSGA.GuidancePath;
 
                     // A designator with at least two letters is kept as it is. Otherwise, like a
                     // bare date, it gets the operation name put in front.
@@ -480,7 +481,7 @@ namespace Mivivel.JalreMex
                     if (extenders.TryGetValue((int)rec.ContourID, out ext) == false)
                     {
                         LSG lsg = new LSG();
-                        lsg.LinestringType = LSGA.PolygonCenter;
+                        lsg.LinestringType = LSGA.GuidancePath;
                         if (recm is S3ABContourNode)
                         {
                             S3ABContourNode nd = (S3ABContourNode)recm;

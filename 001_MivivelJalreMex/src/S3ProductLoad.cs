@@ -5,6 +5,7 @@ namespace Mivivel.JalreMex
 {
     internal unsafe class S3ProductLoad : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_PRODUCT_LOAD;
         protected struct SegmentDefinition
         {
             public double dblSplitPosition;

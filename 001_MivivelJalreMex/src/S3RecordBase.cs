@@ -348,6 +348,70 @@ namespace Mivivel.JalreMex
 
     internal abstract class S3Record : S3RecordBase
     {
+        // Record type byte of each record kind; each record class writes its own.
+        public const byte RECORD_TYPE_POSITION = 1;
+        public const byte RECORD_TYPE_POSITION_COMPRESSED = 2;
+        public const byte RECORD_TYPE_VEHICLE_POSITION = 3;
+        public const byte RECORD_TYPE_ACCUMULATED_AREAS = 4;
+        public const byte RECORD_TYPE_PRODUCT_LOAD = 5;
+        public const byte RECORD_TYPE_GPS_STATUS = 10;
+        public const byte RECORD_TYPE_GPS_STATUS2 = 11;
+        public const byte RECORD_TYPE_SWATH_NUMBER = 12;
+        public const byte RECORD_TYPE_FLOW_MONITOR_CONTROL = 30;
+        public const byte RECORD_TYPE_DUAL_FLOW_MONITOR_CONTROL = 31;
+        public const byte RECORD_TYPE_FLOW_TARGET_RATES = 32;
+        public const byte RECORD_TYPE_DUAL_FLOW_TARGET_RATES = 33;
+        public const byte RECORD_TYPE_TARGET_APPLICATION_RATES = 34;
+        public const byte RECORD_TYPE_SPRAY_EDGES = 35;
+        public const byte RECORD_TYPE_APPLIED_RATES = 36;
+        public const byte RECORD_TYPE_FIRE_DRY_GATES_STATUS = 37;
+        public const byte RECORD_TYPE_SECTION_GEOMETRY = 38;
+        public const byte RECORD_TYPE_SECTION_BITMASK = 39;
+        public const byte RECORD_TYPE_COMPASS = 40;
+        public const byte RECORD_TYPE_LASER_ALTIMETER = 41;
+        public const byte RECORD_TYPE_WIND = 42;
+        public const byte RECORD_TYPE_MARKER = 60;
+        public const byte RECORD_TYPE_MARKER_UNICODE = 61;
+        public const byte RECORD_TYPE_CONTOUR = 62;
+        public const byte RECORD_TYPE_CONTOUR_COMPRESSED = 63;
+        public const byte RECORD_TYPE_CONTOUR_SEGMENT = 64;
+        public const byte RECORD_TYPE_BOUNDARY = 65;
+        public const byte RECORD_TYPE_PIVOT_STRUCTURE = 66;
+        public const byte RECORD_TYPE_SETUP = 100;
+        public const byte RECORD_TYPE_HARDWARE = 101;
+        public const byte RECORD_TYPE_CALIBRATION = 102;
+        public const byte RECORD_TYPE_ENVIRONMENTAL = 103;
+        public const byte RECORD_TYPE_SWATH_SETUP = 104;
+        public const byte RECORD_TYPE_SWATH_SETUP_OVERLAP = 105;
+        public const byte RECORD_TYPE_DIFF_SETUP = 106;
+        public const byte RECORD_TYPE_LBAND_DIAGNOSTICS = 107;
+        public const byte RECORD_TYPE_FLOW_SETUP = 108;
+        public const byte RECORD_TYPE_IMPORTED_MAP_INFO = 109;
+        public const byte RECORD_TYPE_JOB_STRING = 110;
+        public const byte RECORD_TYPE_IMPORTED_MAP_INFO_NAME = 111;
+        public const byte RECORD_TYPE_MULTI_POSITION = 150;
+        public const byte RECORD_TYPE_MULTI_TARGET_APPLICATION_RATES = 151;
+        public const byte RECORD_TYPE_MULTI_APPLIED_RATES = 152;
+        public const byte RECORD_TYPE_MULTI_SECTIONO_GEOMETRY = 153;
+        public const byte RECORD_TYPE_MULTI_SECTION_BITMASK = 154;
+        public const byte RECORD_TYPE_MULTI_FLOW_SETUP = 155;
+        public const byte RECORD_TYPE_MULTI_IMPORTED_MAP_INFO = 156;
+        public const byte RECORD_TYPE_MULTI_DETAIL = 157;
+        public const byte RECORD_TYPE_FILE_STATS = 201;
+        public const byte RECORD_TYPE_OUTBACK_JOB_INFO = 202;
+        public const byte RECORD_TYPE_OUTBACK_SUB_AREA = 203;
+        public const byte RECORD_TYPE_OUTBACK_JOB_NOTES = 204;
+        public const byte RECORD_TYPE_OUTBACK_JOB_NOTES_EXTENSION = 205;
+        public const byte RECORD_TYPE_JOB_INFO_UNICODE_EXTENSION = 206;
+        public const byte RECORD_TYPE_JOB_INFO_UNICODE_EXTENSION_2 = 207;
+        public const byte RECORD_TYPE_FILTER = 208;
+        public const byte RECORD_TYPE_CFF_GUID = 209;
+        public const byte RECORD_TYPE_MESSAGE1 = 240;
+        public const byte RECORD_TYPE_MESSAGE2 = 241;
+        public const byte RECORD_TYPE_MESSAGE3 = 242;
+        public const byte RECORD_TYPE_MESSAGE4 = 243;
+        public const byte RECORD_TYPE_MESSAGE5 = 244;
+
         // Derived types only
         public abstract void InitWithData(byte bType, BinaryReader br, int nTimeZoneOffset);
     }

@@ -13,6 +13,7 @@ namespace Mivivel.JalreMex
 {
     internal class S3TotalBoundaryArea : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_BOUNDARY;
         private float m_fTotalBoundaryAarea;
 
         public S3TotalBoundaryArea()
@@ -35,6 +36,7 @@ namespace Mivivel.JalreMex
 
    internal class S3UnicodeMarker : S3Marker
     {
+       public new const byte RECORD_TYPE = S3Record.RECORD_TYPE_MARKER_UNICODE;
         private byte m_bLabelLength;
         private byte[] m_LabelData;
 

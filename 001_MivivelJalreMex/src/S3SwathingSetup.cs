@@ -11,6 +11,7 @@ namespace Mivivel.JalreMex
     /// </summary>
     class S3SwathingSetup : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_SWATH_SETUP;
         string m_sJobID;
         byte m_bPatternType;
         char m_chPattern;

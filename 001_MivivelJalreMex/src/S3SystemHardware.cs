@@ -11,6 +11,7 @@ namespace Mivivel.JalreMex
     /// </summary>
     class S3SystemHardware : S3Record
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_HARDWARE;
         string m_sSystemType;
         string m_sCpuType;
         string m_sGpsType;

@@ -125,6 +125,7 @@ namespace Mivivel.JalreMex
 
     internal unsafe class S3Position : S3PositionBase
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_POSITION;
         static ILog log = Mivivel.General.AcLogManager.GetLogger(typeof(S3Position));
 
         /// <summary>
@@ -223,6 +224,7 @@ namespace Mivivel.JalreMex
 
     internal unsafe class S3PositionCompressed : S3PositionBase
     {
+        public const byte RECORD_TYPE = S3Record.RECORD_TYPE_POSITION_COMPRESSED;
         static ILog log = Mivivel.General.AcLogManager.GetLogger(typeof(S3PositionCompressed));
 
         private const byte FIXED_LENGTH = 22;

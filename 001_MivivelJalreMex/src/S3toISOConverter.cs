@@ -4,6 +4,7 @@ using System.Linq;
 using static Mivivel.Iso.Xml.BasicComponents;
 using Mivivel.Iso2;
 using Mivivel.General.VB6Interface;
+using Mivivel.Iso;
 using Mivivel.Iso.BinFile;
 using System.IO;
 using Mivivel.General;
@@ -201,7 +202,7 @@ namespace Mivivel.JalreMex
 
                     }
 
-                    tmpTsk.TaskStatus = TSKG.TSKG_4_Completed;
+                    tmpTsk.TaskStatus = TSKG.Finished;
                     
                     CreateTimeElement(file.Positions, fileStatistics, ref tmpTsk);
 
@@ -381,7 +382,7 @@ namespace Mivivel.JalreMex
                     {
                         tmpDET.DeviceElementID = DEVICEELEMEMTID + m_FileCount;
                         tmpDET.DeviceElementObjectId = 1;
-                        tmpDET.DeviceElementType = DETC.DET_1_Device;
+                        tmpDET.DeviceElementType = DETC.Device;
                         tmpDET.DeviceElementDesignator = @"All elements";
                         tmpDET.DeviceElementNumber = 0;
                         tmpDET.ParentObjectID = 0;
@@ -565,7 +566,7 @@ namespace Mivivel.JalreMex
                     tmpTsk.CommentAllocation[i].AllocationStamp[0].Position[0].PositionUP = Convert.ToInt32(m.Altitude * 1000);
                     // The status is always set to the error value, because markers carry no fix
                     // quality.
-                    tmpTsk.CommentAllocation[i].AllocationStamp[0].Position[0].PositionStatus = PTND.PTN_15_Error;
+                    tmpTsk.CommentAllocation[i].AllocationStamp[0].Position[0].PositionStatus = PTND.PositionStatusNotAvailable;
                     tmpTsk.CommentAllocation[i].AllocationStamp[0].Type = 4; //Point
 
                     i++;
@@ -861,7 +862,7 @@ namespace Mivivel.JalreMex
                 // Generate Tlg-element     
                 tmpTlg.Filename = GenerateFileName(m_FileCount, string.Empty);
                 tmpTlg.TimeLogType = new TLT[1];
-                tmpTlg.TimeLogType[0] = TLT.TLT_1_SpatialLog;
+                tmpTlg.TimeLogType[0] = TLT.BinaryType;
                 tsk.TimeLog = new TLG[1];
                 tsk.TimeLog[0] = tmpTlg;
             }
