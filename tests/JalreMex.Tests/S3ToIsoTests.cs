@@ -1,0 +1,141 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using Mivivel.General.VB6Interface;
+using Mivivel.Iso.BinFile;
+using Mivivel.Iso.Xml;
+using Xunit;
+using static Mivivel.Iso.Xml.BasicComponents;
+
+namespace Mivivel.JalreMex.Tests
+{
+    public class S3ToIsoTests
+    {
+        private static readonly DateTime Start = new DateTime(2024, 5, 6, 8, 0, 0);
+
+        /// <summary>
+        /// A position record (type 1, 43 bytes) as the guidance system logs it.
+        /// </summary>
+        private static void WritePosition(BinaryWriter bw, DateTime time, double latitude, double longitude, byte flag)
+        {
+            var data = new List<byte>();
+            data.AddRange(S3Service.CreateS3TimeStamp(time));
+            data.AddRange(BitConverter.GetBytes(latitude));
+            data.AddRange(BitConverter.GetBytes(longitude));
+            data.AddRange(BitConverter.GetBytes(85.5f));   // altitude
+            data.AddRange(BitConverter.GetBytes(7.2f));    // speed
+            data.AddRange(BitConverter.GetBytes(90f));     // track
+            data.AddRange(BitConverter.GetBytes(0f));      // cross track deviation
+            data.Add(0);                                   // differential age
+            data.Add(flag);
+            byte[] record = new byte[] { 165, 43, 1, 0 }.Concat(data).ToArray();
+            record[3] = (byte)record.Where((b, i) => i != 3).Aggregate(0, (x, b) => x ^ b);
+            bw.Write(record);
+        }
+
+        internal static string WriteS3File(string dir)
+        {
+            string file = Path.Combine(dir, "job1.s3");
+            using (var bw = new BinaryWriter(File.Create(file)))
+            {
+                bw.Write(new[] { 'A', 'S' });
+                bw.Write(System.Text.Encoding.ASCII.GetBytes("3.61"));
+                bw.Write((byte)0);
+                new S3OutbackFileStatistics("3.61").Write(bw);
+                new S3OutbackJobInfo(false, "Hof Ost", "Acker Nord", "Fritz", "Spritze", "Pflanzenschutz", "Weizen").Write(bw);
+                for (int i = 0; i < 4; i++)
+                    WritePosition(bw, Start.AddSeconds(i), 52.0 + i * 0.0001, 10.0, 1);
+                new S3UnicodeMarker(130, 52.0, 10.0, 0f, "Feldgrenze").Write(bw, true);
+                new S3UnicodeMarker(128, 52.0, 10.001, 0f, "").Write(bw, true);
+                new S3UnicodeMarker(128, 52.001, 10.001, 0f, "").Write(bw, true);
+                new S3UnicodeMarker(130, 52.5, 10.5, 0f, "Ende").Write(bw, true);
+                new S3UnicodeMarker(5, 52.0, 10.0, 0f, "AB1").Write(bw, true);
+                new S3UnicodeMarker(6, 52.001, 10.0, 0f, "AB1").Write(bw, true);
+                new S3UnicodeMarker(2, 52.0005, 10.0005, 0f, "Stein").Write(bw, true);
+            }
+            return file;
+        }
+
+        /// <summary>
+        /// The fields that the program's ConvertAirStar2ISOXML hands over.
+        /// </summary>
+        internal static string[] Convert(string sourceFiles, string destDir, int readFlags)
+        {
+            var parameters = new Parameters();
+            parameters.SetValue("LogFile", Path.Combine(destDir, "log4net.log"));
+            parameters.SetValue("SrcFile", sourceFiles);
+            parameters.SetValue("DestDir", destDir);
+            parameters.SetValue("ReadFlags", readFlags.ToString());
+            string[] fieldsIn = new string[10];
+            parameters.CopyToArray(ref fieldsIn, ":");
+            string[] fieldsOut = new string[15];
+            new S3toISOConverter().DoConvert(fieldsIn, fieldsOut);
+            return fieldsOut;
+        }
+
+        [Fact]
+        public void RecordingBecomesTaskDataWithBoundaryGuidanceLineCommentAndTimeLog()
+        {
+            string dir = IsoToS3Tests.NewFolder();
+            string outDir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName;
+            Convert(WriteS3File(dir), outDir, 0);
+
+            var xtd = (IsoBusXml)XMLBasics.fromXMLFile(Path.Combine(outDir, "TASKDATA.XML"), typeof(IsoBusXml));
+            Assert.Equal("Hof Ost", xtd.Farm.Single().FarmDesignator);
+            var pfd = xtd.Partfield.Single();
+            Assert.Equal("Acker Nord", pfd.PartfieldDesignator);
+            var ring = pfd.Polygon.Single().Linestring.Single();
+            Assert.Equal(LSGA.PolygonExterior, ring.LinestringType);
+            Assert.Equal(4, ring.Point.Length);
+            Assert.Equal(LSGA.GuidancePath, pfd.Linestring.Single().LinestringType);
+            Assert.Equal(52.001m, pfd.Linestring.Single().Point[1].PointNorth);
+            var task = xtd.Task.Single();
+            Assert.Equal(TSKG.Finished, task.TaskStatus);
+            Assert.Equal("Stein", task.CommentAllocation.Single().FreeCommentText);
+            Assert.Equal("TLG00001", task.TimeLog.Single().Filename);
+
+            var reader = new TLGBinReader(Path.Combine(outDir, "TLG00001.bin"), TLGBinReader.TlgReaderFlags.trfRsFixedLength, PositionAttributes.paFull31);
+            var positions = new List<TLGBinReader.TLG_Struct>();
+            TLGBinReader.TLG_Struct tlg = default(TLGBinReader.TLG_Struct);
+            while (reader.Read2(ref tlg))
+                positions.Add(tlg);
+            reader.Done();
+            Assert.Equal(4, positions.Count);
+            Assert.Equal(520003000, positions[3].nPositionNorth);
+            Assert.Equal(100000000, positions[3].nPositionEast);
+            Assert.Equal(8u * 3600 * 1000 + 3000, positions[3].nTimeOfDay);
+            Assert.True(File.Exists(Path.Combine(outDir, "TLG00001.xml")));
+        }
+
+        [Theory]
+        [InlineData(4)]
+        [InlineData(8)]
+        [InlineData(16)]
+        public void ReadFlagsLeaveTheirPartOut(int readFlags)
+        {
+            string dir = IsoToS3Tests.NewFolder();
+            string outDir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName;
+            Convert(WriteS3File(dir), outDir, readFlags);
+
+            var xtd = (IsoBusXml)XMLBasics.fromXMLFile(Path.Combine(outDir, "TASKDATA.XML"), typeof(IsoBusXml));
+            var pfd = xtd.Partfield.Single();
+            Assert.Equal(readFlags == 4, pfd.Linestring == null);
+            Assert.Equal(readFlags == 8, pfd.Polygon == null);
+            Assert.Equal(readFlags == 16, xtd.Task == null);
+            Assert.Equal(readFlags == 16, !File.Exists(Path.Combine(outDir, "TLG00001.bin")));
+        }
+
+        [Fact]
+        public void MissingSourceFileGoesToTheErrorListAndTheOthersConvert()
+        {
+            string dir = IsoToS3Tests.NewFolder();
+            string missing = Path.Combine(dir, "missing.s3");
+            string[] fieldsOut = Convert(missing + "|" + WriteS3File(dir), dir, 0);
+
+            Assert.Contains("ErrorFiles:" + missing, fieldsOut);
+            var xtd = (IsoBusXml)XMLBasics.fromXMLFile(Path.Combine(dir, "TASKDATA.XML"), typeof(IsoBusXml));
+            Assert.Single(xtd.Task);
+        }
+    }
+}
