@@ -111,5 +111,26 @@ namespace Mivivel.JalreMex.Tests
             string name = Path.GetFileName(Directory.GetFiles(dateDir, "*.tem").Single());
             Assert.DoesNotContain("Acker", name);
         }
+
+        [Fact]
+        public void BoundaryIsDensifiedToTheMaximumDistance()
+        {
+            // Neighbours 0.0005 degrees apart along a meridian: about 55.6 m.
+            var ring = new[] { Point(52.0, 10.0), Point(52.0005, 10.0), Point(52.001, 10.0), Point(52.0, 10.0) };
+            string dir = NewFolder();
+            string taskData = WriteTaskData(dir, ring);
+
+            string denseDir = NewFolder();
+            Convert(taskData, denseDir, boundaryDistMax: 20f);
+            var dense = Read(Directory.GetFiles(denseDir, "*.tem").Single()).FieldBoundaryMarker;
+            // 55.6 m / 20 m gives 2 new points per gap, 111 m / 20 m gives 5 on the way back.
+            Assert.Equal(4 + 2 + 2 + 5, dense.Count);
+            double[] steps = dense.Zip(dense.Skip(1), (a, b) => Math.Abs(b.Latitude - a.Latitude) * 111250).ToArray();
+            Assert.All(steps, step => Assert.InRange(step, 18.0, 19.0));
+
+            string plainDir = NewFolder();
+            Convert(taskData, plainDir, boundaryDistMax: 0f);
+            Assert.Equal(4, Read(Directory.GetFiles(plainDir, "*.tem").Single()).FieldBoundaryMarker.Count);
+        }
     }
 }
