@@ -57,7 +57,7 @@ namespace AirStar_ISOXML_Konverter
                     catch (Exception)
                     {
                         isConversionSuccessful = false;
-                        retMessage = string.Format(l10n.GetString("UnableToCreateTargetFile_1"));
+                        retMessage = string.Format(l10n.GetString("UnableToCreateTargetFile_1"), finalTargetFile);
                     }
                 }
                 if (isConversionSuccessful)

@@ -60,7 +60,7 @@ namespace AirStar_ISOXML_Konverter
                     // A missing, unreadable or zero-length source file stops the conversion before
                     // any folder is touched.
                     if ((sourceFileInfo == null) || (!sourceFileInfo.Exists) || (sourceFileInfo.Length == 0)) {
-                        retMessage = string.Format(l10n.GetString("SourceFileDoesntExistOrEmpty_1")) +
+                        retMessage = string.Format(l10n.GetString("SourceFileDoesntExistOrEmpty_1"), sourceFile) +
                             "\r\n\r\n" + l10n.GetString("PleaseSelectIsoxmlSource");
                         isConversionSuccessful = false;
                     } else {
@@ -72,7 +72,7 @@ namespace AirStar_ISOXML_Konverter
                 if (isConversionSuccessful && !System.IO.Directory.Exists(targetDirectory))
                 {
                     // Target folder available?
-                    retMessage = string.Format(l10n.GetString("TargetFolderDoesntExistOrInaccessible_1"));
+                    retMessage = string.Format(l10n.GetString("TargetFolderDoesntExistOrInaccessible_1"), targetDirectory);
                     isConversionSuccessful = false;
                 }
 

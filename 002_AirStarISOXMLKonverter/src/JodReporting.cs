@@ -10,8 +10,8 @@ namespace AirStar_ISOXML_Konverter {
       public static void Init (string appTitle, string appVersion, string installationUUID, string jsonFilePath) {
         Settings settings = Settings.Default;
 
-        DebLibAN.DebLib.Init(jsonFilePath, "", "MOB", "Windows?");
-        DebLibAN.DebLib.InitCommonEntryValues(appTitle, appVersion, installationUUID);
+        DebugLibrary.DebugLib.Init(jsonFilePath, "", "MOB", "Windows?");
+        DebugLibrary.DebugLib.InitCommonEntryValues(appTitle, appVersion, installationUUID);
 
         CultureInfo cultureInfoDE = new CultureInfo("de-DE");
         // Encodes year and week as year*100+week, so week 5 of 2024 gives 202405. The FirstDay
@@ -27,19 +27,19 @@ namespace AirStar_ISOXML_Konverter {
             string payload = "UUID: " + settings.InstallationUUID + ", Culture: " + culture + ", YearNWeek: " + settings.UsageYearNWeek + ", " + "IsoXml2AirStar: "
                 + settings.UsageI2ACountLifetime + "/" + settings.UsageI2ACount + ", " + "AirStar2IsoXml: "
                 + settings.UsageA2ICountLifetime + "/" + settings.UsageA2ICount;
-            DebLibAN.DebLib.AddNewEntry("Weekly Report", payload);
-            DebLibAN.DebLib.SendNewEntries();
-            DebLibAN.DebLib.CleanEntries();
+            DebugLibrary.DebugLib.AddNewEntry("Weekly Report", payload);
+            DebugLibrary.DebugLib.SendNewEntries();
+            DebugLibrary.DebugLib.CleanEntries();
 
             // Only the weekly counters reset. The lifetime totals keep growing.
             settings.UsageA2ICount = 0;
             settings.UsageI2ACount = 0;
           } else {
-            DebLibAN.DebLib.SendNewEntries();
+            DebugLibrary.DebugLib.SendNewEntries();
           }
 
         } else {
-          DebLibAN.DebLib.SendNewEntries();
+          DebugLibrary.DebugLib.SendNewEntries();
         }
 
         // This is stored even when nothing was reported, so a report fires at most once per week.

@@ -83,6 +83,7 @@ namespace AirStar_ISOXML_Konverter {
         if (settings.InstallationUUID == Guid.Empty) {
           settings.InstallationUUID = Guid.NewGuid();
           settings.Save();
+          lnkInfUUID.Text = settings.InstallationUUID.ToString();
         }
         // *****************************************************************
         this.Text = appTitle;

@@ -48,6 +48,77 @@ namespace DebugLibrary
         /// </summary>
         public static void WriteLog() { logEntries.Write(); }
 
+        private static string productName;
+        private static string productVersion;
+        private static string customerNumber;
+
+        /// <summary>
+        /// Points the log at a JSON file and sets the tracker; an empty url keeps the default.
+        /// The entries are loaded again from the new file on their next use.
+        /// </summary>
+        public static void Init(string jsonFilePath, string url, string project, string environment)
+        {
+            LogfilePath = Path.GetDirectoryName(jsonFilePath);
+            LogfileTitle = Path.GetFileName(jsonFilePath);
+            if (!string.IsNullOrEmpty(url))
+                JiraUrl = url;
+            JiraProjectName = project;
+            Environment = environment;
+            logEntries = null;
+        }
+
+        /// <summary>
+        /// Product, version and customer that every new entry carries.
+        /// </summary>
+        public static void InitCommonEntryValues(string product, string version, string customer)
+        {
+            productName = product;
+            productVersion = version;
+            customerNumber = customer;
+        }
+
+        /// <summary>
+        /// Adds a new, unsent entry and writes the log.
+        /// </summary>
+        public static void AddNewEntry(string title, string text)
+        {
+            Entries.Add(new LogEntry
+            {
+                Datum = DateTime.Now,
+                Fehlerbezeichnung = title,
+                Logdaten = text,
+                Produktname = productName,
+                Version = productVersion,
+                Kundennummer = customerNumber,
+            });
+            WriteLog();
+        }
+
+        /// <summary>
+        /// Sends every entry not sent yet; one the tracker does not take is marked as not sent and
+        /// stays in the log for the next try.
+        /// </summary>
+        public static void SendNewEntries()
+        {
+            foreach (var entry in Entries.Where(e => e.Status != Bearbeitungsstatus.Versendet).ToList())
+            {
+                if (!(SendToJira(entry) is JiraIssue))
+                {
+                    entry.Status = Bearbeitungsstatus.NichtVersendet;
+                    WriteLog();
+                }
+            }
+        }
+
+        /// <summary>
+        /// Removes the sent entries from the log.
+        /// </summary>
+        public static void CleanEntries()
+        {
+            Entries.RemoveAll(e => e.Status == Bearbeitungsstatus.Versendet);
+            WriteLog();
+        }
+
         /// <summary>
         /// Posts one entry as a tracker issue. Returns the parsed JiraIssue on a 2xx status,
         /// otherwise the response text, the default text or the caught exception.

@@ -10,14 +10,14 @@ namespace Mivivel.JalreMex.Tests
 {
     public class IsoToS3Tests
     {
-        internal static string NewFolder()
+        public static string NewFolder()
         {
             string dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(dir);
             return dir;
         }
 
-        internal static PNT Point(double north, double east)
+        public static PNT Point(double north, double east)
         {
             return new PNT { PointType = PNTA.other, PointNorth = (decimal)north, PointEast = (decimal)east };
         }
@@ -25,7 +25,7 @@ namespace Mivivel.JalreMex.Tests
         /// <summary>
         /// A task on a field with one boundary ring and one A-B guidance line.
         /// </summary>
-        internal static string WriteTaskData(string dir, params PNT[] boundary)
+        public static string WriteTaskData(string dir, params PNT[] boundary)
         {
             var xtd = new IsoBusXml();
             Mivivel.Iso2.IsoLib2.WriteIsoHeader(ref xtd);

@@ -34,7 +34,7 @@ namespace Mivivel.JalreMex.Tests
             bw.Write(record);
         }
 
-        internal static string WriteS3File(string dir)
+        public static string WriteS3File(string dir)
         {
             string file = Path.Combine(dir, "job1.s3");
             using (var bw = new BinaryWriter(File.Create(file)))
