@@ -10,7 +10,7 @@ namespace AirStar_ISOXML_Konverter {
       public static void Init (string appTitle, string appVersion, string installationUUID, string jsonFilePath) {
         Settings settings = Settings.Default;
 
-        DebugLibrary.DebugLib.Init(jsonFilePath, "", "MOB", "Windows?");
+        DebugLibrary.DebugLib.Init(jsonFilePath, settings.TrackerUrl, "MOB", "Windows?");
         DebugLibrary.DebugLib.InitCommonEntryValues(appTitle, appVersion, installationUUID);
 
         CultureInfo cultureInfoDE = new CultureInfo("de-DE");

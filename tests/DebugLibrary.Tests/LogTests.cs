@@ -4,6 +4,7 @@ using System.Text;
 using DebugLibrary;
 using DebugLibrary.Logfile;
 using DebugLibrary.Logfile.Data;
+using TrackerStandIn;
 using Xunit;
 
 namespace DebugLibrary.Tests
@@ -58,6 +59,34 @@ namespace DebugLibrary.Tests
             user = "default";
             AlterCred.GetAlterCredentials(ref user, ref password);
             Assert.Equal("default", user);
+        }
+
+        internal static string FreeUrl()
+        {
+            var probe = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+            probe.Start();
+            int port = ((System.Net.IPEndPoint)probe.LocalEndpoint).Port;
+            probe.Stop();
+            return "http://127.0.0.1:" + port + "/rest/api/2/issue/";
+        }
+
+        [Fact]
+        public void EntrySentToTheTrackerIsMarkedSentInTheLog()
+        {
+            string dir = NewFolder();
+            string url = FreeUrl();
+            using (var tracker = new Tracker(url))
+            {
+                tracker.Start();
+                DebugLib.Init(Path.Combine(dir, "report.json"), url, "MOB", "Linux");
+                DebugLib.InitCommonEntryValues("Konverter", "1.0", "4711");
+                DebugLib.AddNewEntry("Absturz", "Stack");
+
+                var issue = Assert.IsType<JiraIssue>(DebugLib.SendToJira(DebugLib.Entries[0]));
+                Assert.Equal("MOB-1", issue.key);
+                Assert.Equal("Produkt: Konverter, Kunde: 4711, Fehler: Absturz", (string)tracker.Received[0]["summary"]);
+                Assert.Equal(Bearbeitungsstatus.Versendet, new LogEntries(dir, "report.json").Entries[0].Status);
+            }
         }
     }
 }

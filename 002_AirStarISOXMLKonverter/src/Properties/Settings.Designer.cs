@@ -316,5 +316,17 @@ namespace AirStar_ISOXML_Konverter.Properties {
                 return ((string)(this["AirStarVersion"]));
             }
         }
+
+        /// <summary>
+        /// Address of the tracker the usage report is sent to; empty keeps DebugLib's own.
+        /// </summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("")]
+        public string TrackerUrl {
+            get {
+                return ((string)(this["TrackerUrl"]));
+            }
+        }
     }
 }
