@@ -64,29 +64,26 @@ namespace Mivivel.General.VB6Interface
         /// </summary>
         public bool ParseValue(string name, ref int value)
         {
-            string text = null;
-            int result;
-            if (!ParseValue(name, ref text) || !int.TryParse(text, NumberStyles.Integer, CultureInfo.CurrentCulture, out result))
-                return false;
-            value = result;
-            return true;
+            return ParseNumber(name, ref value, NumberStyles.Integer, int.TryParse);
         }
 
         public bool ParseValue(string name, ref uint value)
         {
-            string text = null;
-            uint result;
-            if (!ParseValue(name, ref text) || !uint.TryParse(text, NumberStyles.Integer, CultureInfo.CurrentCulture, out result))
-                return false;
-            value = result;
-            return true;
+            return ParseNumber(name, ref value, NumberStyles.Integer, uint.TryParse);
         }
 
         public bool ParseValue(string name, ref double value)
         {
+            return ParseNumber(name, ref value, NumberStyles.Float | NumberStyles.AllowThousands, double.TryParse);
+        }
+
+        private delegate bool TryParser<T>(string text, NumberStyles styles, IFormatProvider provider, out T result);
+
+        private bool ParseNumber<T>(string name, ref T value, NumberStyles styles, TryParser<T> tryParse)
+        {
             string text = null;
-            double result;
-            if (!ParseValue(name, ref text) || !double.TryParse(text, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.CurrentCulture, out result))
+            T result;
+            if (!ParseValue(name, ref text) || !tryParse(text, styles, CultureInfo.CurrentCulture, out result))
                 return false;
             value = result;
             return true;
