@@ -9,7 +9,7 @@ namespace Mivivel.JalreMex
         EndPointS3 = 6,                 // Swath 'B'
         ContinousTag1PointS3 = 7,       // Swath 'C'
         ModelPolygonPoint = 128,        // Polygon continuation vertex
-        StartOpenPolygonS3 = 129,       // Start open polyline
+        StartOpenPolygonS3 = 131,       // Start exclusion polygon
         StartClosedPolygonS3 = 130,     // Start inclusion polygon
     }
 

@@ -49,6 +49,9 @@ namespace Mivivel.JalreMex.Tests
                 new S3UnicodeMarker(130, 52.0, 10.0, 0f, "Feldgrenze").Write(bw, true);
                 new S3UnicodeMarker(128, 52.0, 10.001, 0f, "").Write(bw, true);
                 new S3UnicodeMarker(128, 52.001, 10.001, 0f, "").Write(bw, true);
+                new S3UnicodeMarker(131, 52.0002, 10.0002, 0f, "Teich").Write(bw, true);
+                new S3UnicodeMarker(128, 52.0002, 10.0004, 0f, "").Write(bw, true);
+                new S3UnicodeMarker(128, 52.0004, 10.0004, 0f, "").Write(bw, true);
                 new S3UnicodeMarker(130, 52.5, 10.5, 0f, "Ende").Write(bw, true);
                 new S3UnicodeMarker(5, 52.0, 10.0, 0f, "AB1").Write(bw, true);
                 new S3UnicodeMarker(6, 52.001, 10.0, 0f, "AB1").Write(bw, true);
@@ -85,9 +88,12 @@ namespace Mivivel.JalreMex.Tests
             Assert.Equal("Hof Ost", xtd.Farm.Single().FarmDesignator);
             var pfd = xtd.Partfield.Single();
             Assert.Equal("Acker Nord", pfd.PartfieldDesignator);
-            var ring = pfd.Polygon.Single().Linestring.Single();
-            Assert.Equal(LSGA.PolygonExterior, ring.LinestringType);
-            Assert.Equal(4, ring.Point.Length);
+            var rings = pfd.Polygon.Single().Linestring;
+            Assert.Equal(2, rings.Length);
+            Assert.Equal(LSGA.PolygonExterior, rings[0].LinestringType);
+            Assert.Equal(LSGA.PolygonInterior, rings[1].LinestringType);
+            Assert.Equal(new[] { 52.0m, 52.0m, 52.001m, 52.0m }, rings[0].Point.Select(p => p.PointNorth));
+            Assert.Equal(new[] { 10.0002m, 10.0004m, 10.0004m, 10.0002m }, rings[1].Point.Select(p => p.PointEast));
             Assert.Equal(LSGA.GuidancePath, pfd.Linestring.Single().LinestringType);
             Assert.Equal(52.001m, pfd.Linestring.Single().Point[1].PointNorth);
             var task = xtd.Task.Single();
