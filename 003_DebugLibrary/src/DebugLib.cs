@@ -53,12 +53,12 @@ namespace DebugLibrary
         private static string customerNumber;
 
         /// <summary>
-        /// Points the log at a JSON file and sets the tracker; an empty url keeps the default.
-        /// The entries are loaded again from the new file on their next use.
+        /// Points the log at a JSON file, creating its folder, and sets the tracker; an empty url
+        /// keeps the default. The entries are loaded again from the new file on their next use.
         /// </summary>
         public static void Init(string jsonFilePath, string url, string project, string environment)
         {
-            LogfilePath = Path.GetDirectoryName(jsonFilePath);
+            LogfilePath = Directory.CreateDirectory(Path.GetDirectoryName(jsonFilePath)).FullName;
             LogfileTitle = Path.GetFileName(jsonFilePath);
             if (!string.IsNullOrEmpty(url))
                 JiraUrl = url;

@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Windows.Forms;
 using AirStar_ISOXML_Konverter.Properties;
 using DebugLibrary.Logfile;
 using DebugLibrary.Logfile.Data;
@@ -11,7 +12,7 @@ namespace AirStar_ISOXML_Konverter.Tests
 {
     public class UsageReportTests
     {
-        private static string Start(string trackerUrl)
+        private static void SetWeekDue(string trackerUrl)
         {
             var settings = Settings.Default;
             settings.Reset();
@@ -21,6 +22,11 @@ namespace AirStar_ISOXML_Konverter.Tests
             settings.UsageA2ICountLifetime = 5;
             settings.UsageI2ACount = 1;
             settings.UsageI2ACountLifetime = 3;
+        }
+
+        private static string Start(string trackerUrl)
+        {
+            SetWeekDue(trackerUrl);
             string report = Path.Combine(IsoToS3Tests.NewFolder(), "report.json");
             JodReporting.Init("Konverter", "1.0", "uuid-1", report);
             return report;
@@ -49,11 +55,19 @@ namespace AirStar_ISOXML_Konverter.Tests
         }
 
         [Fact]
-        public void UnreachableTrackerKeepsTheReportUnsent()
+        public void StartWithMissingDataFolderKeepsTheReportUnsentThere()
         {
-            string report = Start("http://127.0.0.1:1/rest/api/2/issue/");
+            SetWeekDue("http://127.0.0.1:1/rest/api/2/issue/");
+            var main = new Main();
+            // The data folder that Main computes for its own assembly.
+            string dataFolder = Environment.GetEnvironmentVariable("AS2ISO_DATA");
+            if (Directory.Exists(dataFolder))
+                Directory.Delete(dataFolder, true);
+            main.Show();
+            Application.DoEvents();
+            main.Close();
 
-            var entry = Assert.Single(new LogEntries(Path.GetDirectoryName(report), "report.json").Entries);
+            var entry = Assert.Single(new LogEntries(dataFolder, "report.json").Entries);
             Assert.Equal("Weekly Report", entry.Fehlerbezeichnung);
             Assert.NotEqual(Bearbeitungsstatus.Versendet, entry.Status);
             Assert.Equal(0, Settings.Default.UsageA2ICount);
