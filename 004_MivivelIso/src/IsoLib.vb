@@ -99,16 +99,18 @@ Public Class IsoLib
                 fieldName = sSrcString
                 Exit Sub
             End If
-            ' If the dash is among the last two characters, the name stays empty and the whole
-            ' trimmed string becomes the number.
-            If (nIndex + 3) <= sSrcString.Length Then
-                fieldName = sSrcString.Substring(nIndex + 3)
+            ' The name begins three characters after the dash ("0154-01 Name"), or two when a
+            ' blank follows the dash ("0154 - Name"). If the dash is among the last characters,
+            ' the name stays empty and the whole trimmed string becomes the number.
+            Dim nNameOffset As Short = If(nIndex + 1 < sSrcString.Length AndAlso sSrcString(nIndex + 1) = " "c, 2S, 3S)
+            If (nIndex + nNameOffset) <= sSrcString.Length Then
+                fieldName = sSrcString.Substring(nIndex + nNameOffset)
                 fieldName = fieldName.Trim()
             End If
-            ' The number is everything before the name part, so it keeps the dash and separators
-            ' until they are trimmed.
+            ' The number is everything before the name part, trimmed of separators, so a trailing
+            ' " -" goes but "-01" stays.
             fieldNumber = sSrcString.Substring(0, sSrcString.Length - fieldName.Length)
-            fieldNumber = fieldNumber.Trim()
+            fieldNumber = fieldNumber.Trim().TrimEnd("-"c).TrimEnd()
         Catch ex As Exception
             Throw ex
         End Try

@@ -73,7 +73,7 @@ Friend Class TlgXmlReader
             Return -1
         End If
 
-        Dim i As Byte
+        Dim i As Integer
 
         For i = bOrderNumberStart To m_cDlv - 1
             If m_adlv(i).wProcessDataDDI = wDDI Then
@@ -106,8 +106,11 @@ Friend Class TlgXmlReader
         Dim xmlser As New XmlSerializer(GetType(ISO_XmlTimeLog))
         Dim reader As TextReader = New StreamReader(m_sXmlFileName)
 
-        obj = xmlser.Deserialize(reader)
-        reader.Close()
+        Try
+            obj = xmlser.Deserialize(reader)
+        Finally
+            reader.Close()
+        End Try
 
         Dim xmlIso As ISO_XmlTimeLog = DirectCast(obj, ISO_XmlTimeLog)
         ' Attribute flags from the root and the Position element are combined.
@@ -135,6 +138,9 @@ Friend Class TlgXmlReader
                         .wProcessDataDDI = 0
                     End If
                     .sDeviceElementIdRef = dlvTmp.DeviceElementIdRef
+                    .nDataLogPGN = dlvTmp.DataLogPGN
+                    .bPGNStartBit = dlvTmp.DataLogPGNStartBit
+                    .bPGNStopBit = dlvTmp.DataLogPGNStopBit
                 End With
 
                 m_cDlv += 1

@@ -77,5 +77,8 @@ Public Class IsoXmlFileTests
         IsoLib.GetSplitFieldNameAndNumber("0154-01 Acker 2", sName, sNumber)
         Assert.Equal("Acker 2", sName)
         Assert.Equal("0154-01", sNumber)
+        IsoLib.GetSplitFieldNameAndNumber("0154 - Acker 2", sName, sNumber)
+        Assert.Equal("Acker 2", sName)
+        Assert.Equal("0154", sNumber)
     End Sub
 End Class

@@ -50,6 +50,16 @@ Public Class TlgScanTests
     End Sub
 
     <Fact>
+    Public Sub SelectorValveValueOfPgn65096IsReadAsGroundSpeed()
+        Dim sXml As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xml")
+        File.WriteAllText(sXml, "<TIM A=""""><PTN A="""" B=""""/>" &
+                          "<DLV A=""DFFE"" C=""DET1"" D=""65096"" E=""0"" F=""15""/><DLV A=""0084"" C=""DET1""/></TIM>")
+        Dim reader As New TlgXmlReader()
+        Assert.Equal(2, reader.ReadAll(sXml))
+        Assert.Equal(0S, reader.FindDDI(&HE006US, 0))
+    End Sub
+
+    <Fact>
     Public Sub MissingLogFileGivesMinusTen()
         Dim ptn As PTN = Nothing
         Assert.Equal(-10, New TLGBinScanner().ExtractExtremities("/nonexistent/TLG00009.bin", ptn, ptn, ptn, ptn))

@@ -55,6 +55,8 @@ Friend Class TlgBinReaderValid
                             End If
                         Else
                             nCountHeaders += 1
+                            ' Bytes up to the end of an invalid record count as skipped.
+                            nSeekPos = m_br.BaseStream.Seek(0, IO.SeekOrigin.Current)
                         End If
                     End While
                     ''' hier für For gelandet, so ist noch nix OK
@@ -120,7 +122,7 @@ Friend Class TlgBinReaderValid
     ''' (0,0) counts as no position. Out-of-range values fall through and return False.
     ''' </summary>
     Function IsTlgPositionValid(ByRef tlg As TLG_Struct) As Boolean
-        If tlg.nPositionNorth >= -900000000 AndAlso tlg.nPositionNorth <= 900000000 AndAlso tlg.nPositionEast >= -3600000000 AndAlso tlg.nPositionEast <= 3600000000 Then
+        If tlg.nPositionNorth >= -900000000 AndAlso tlg.nPositionNorth <= 900000000 AndAlso tlg.nPositionEast >= -1800000000 AndAlso tlg.nPositionEast <= 1800000000 Then
             If tlg.nPositionNorth <> 0 OrElse tlg.nPositionEast <> 0 Then
                 Return True
             End If
@@ -167,7 +169,7 @@ Friend Class TlgBinReaderValid
 
         If bValid Then
             If m_nPositionAttributes And Xml.BasicComponents.PositionAttributes.paPositionEastB Then
-                bValid = (tlg.nPositionEast > -3600000000 And tlg.nPositionEast < 3600000000)
+                bValid = (tlg.nPositionEast > -1800000000 And tlg.nPositionEast < 1800000000)
 
             End If
         End If

@@ -641,6 +641,15 @@ Namespace Xml
             ''' IDREF holding a DET id.
             ''' </summary>
             <XmlAttribute("C", DataType:="IDREF")> Public DeviceElementIdRef As String
+            ''' <summary>
+            ''' PGN and its start and stop bit, written only when set.
+            ''' </summary>
+            <XmlAttribute("D")> Public DataLogPGN As UInt32
+            <XmlIgnore()> Public DataLogPGNSpecified As Boolean
+            <XmlAttribute("E")> Public DataLogPGNStartBit As Byte
+            <XmlIgnore()> Public DataLogPGNStartBitSpecified As Boolean
+            <XmlAttribute("F")> Public DataLogPGNStopBit As Byte
+            <XmlIgnore()> Public DataLogPGNStopBitSpecified As Boolean
         End Class
         ''' <summary>
         ''' DLV_TimeLog has no value attribute. DLV adds B, a Double that is always written, as 0

@@ -105,9 +105,12 @@ End Class
 
             serializer = New XmlSerializer(typ)
             reader = New StreamWriter(path)
-            serializer.Serialize(reader, data)
+            Try
+                serializer.Serialize(reader, data)
+            Finally
+                reader.Close()
+            End Try
             serializer = Nothing
-            reader.Close()
             Return 0
 
         Catch ex As Exception
@@ -196,8 +199,11 @@ End Class
 
             serializer = New XmlSerializer(typ)
             reader = New StreamReader(sXmlFile)
-            data = serializer.Deserialize(reader)
-            reader.Close()
+            Try
+                data = serializer.Deserialize(reader)
+            Finally
+                reader.Close()
+            End Try
             serializer = Nothing
             Return data
         Catch ex As Exception
@@ -219,6 +225,7 @@ End Class
 
             serializer = New XmlSerializer(typ)
             reader = New StreamReader(sXmlFile)
+            Try
 
             If mit_encoding = True Then
                 sTemp = reader.ReadLine
@@ -240,7 +247,9 @@ End Class
 
             End If
             data = serializer.Deserialize(reader)
-            reader.Close()
+            Finally
+                If reader IsNot Nothing Then reader.Close()
+            End Try
             serializer = Nothing
             Return data
         Catch ex As Exception
@@ -267,10 +276,13 @@ End Class
         AddHandler settings.ValidationEventHandler, AddressOf validationEvent
         reader = XmlReader.Create(xmlFilePath, settings)
         ' Validation happens only as the document is read, so the whole file must be read through.
-        Do While (reader.Read())
-            ' empty fallthru
-        Loop
-        reader.Close()
+        Try
+            Do While (reader.Read())
+                ' empty fallthru
+            Loop
+        Finally
+            reader.Close()
+        End Try
         settings = Nothing
         sc = Nothing
 
