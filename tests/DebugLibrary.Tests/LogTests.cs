@@ -34,11 +34,15 @@ namespace DebugLibrary.Tests
         }
 
         [Fact]
-        public void MalformedLogFileStartsAnEmptyList()
+        public void MalformedLogFileStartsAnEmptyListAndIsKept()
         {
             string dir = NewFolder();
             File.WriteAllText(Path.Combine(dir, "Errorlog.json"), "{ not json");
-            Assert.Empty(new LogEntries(dir, null).Entries);
+            var log = new LogEntries(dir, null);
+            Assert.Empty(log.Entries);
+            log.Entries.Add(new LogEntry { Fehlerbezeichnung = "Weekly Report" });
+            log.Write();
+            Assert.Equal("{ not json", File.ReadAllText(Path.Combine(dir, "Errorlog.json")));
         }
 
         [Fact]

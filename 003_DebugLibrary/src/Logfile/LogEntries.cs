@@ -32,8 +32,8 @@ namespace DebugLibrary.Logfile
             else
                 logFileName += logfileTitle;
 
-            // A missing, unreadable or malformed file leaves an empty list; the next Write then
-            // overwrites that file.
+            // A missing, unreadable or malformed file leaves an empty list; an existing file that
+            // could not be read is kept, Write leaves it alone.
             try
             {
                 using (StreamReader sr = new StreamReader(logFileName))
@@ -43,7 +43,9 @@ namespace DebugLibrary.Logfile
                 }
             }
             catch (Exception)
-            { }
+            {
+                unreadableFileKept = File.Exists(logFileName);
+            }
 
             if (logEntries == null)
                 logEntries = new LogEntryList();
@@ -54,6 +56,8 @@ namespace DebugLibrary.Logfile
         public void Write()
         {
             // Replaces the whole file with the current list.
+            if (unreadableFileKept)
+                return;
             using (StreamWriter sw = new StreamWriter(logFileName))
             {
                 JsonSerializer serializer = new JsonSerializer();
@@ -63,5 +67,6 @@ namespace DebugLibrary.Logfile
 
         private string logFileName;
         private LogEntryList logEntries;
+        private bool unreadableFileKept;
     }
 }
