@@ -77,10 +77,10 @@ namespace AirStar_ISOXML_Konverter
                 }
 
                 // (3) Removable drive check
-                if (isConversionSuccessful)
+                if (isConversionSuccessful && !targetDirectory.StartsWith(@"\\"))
                 {
                     // Only the drive type of the target's root is checked. Fixed and network
-                    // drives are written without asking.
+                    // drives, and network shares, are written without asking.
                     DriveInfo driveInfo = new DriveInfo(Path.GetPathRoot(targetDirectory));
                     if (driveInfo.DriveType == DriveType.Removable)
                     {

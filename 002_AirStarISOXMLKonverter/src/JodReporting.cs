@@ -15,8 +15,10 @@ namespace AirStar_ISOXML_Konverter {
 
         CultureInfo cultureInfoDE = new CultureInfo("de-DE");
         // Encodes year and week as year*100+week, so week 5 of 2024 gives 202405. The FirstDay
-        // rule puts 1 January in week 1, so the year part always matches the week.
-        _currentYearNWeek = DateTime.Now.Year * 100 + cultureInfoDE.Calendar.GetWeekOfYear(DateTime.Now, CalendarWeekRule.FirstDay, DayOfWeek.Monday);
+        // rule puts 1 January in week 1, and the time is read once, so the year part always
+        // matches the week.
+        DateTime now = DateTime.Now;
+        _currentYearNWeek = now.Year * 100 + cultureInfoDE.Calendar.GetWeekOfYear(now, CalendarWeekRule.FirstDay, DayOfWeek.Monday);
 
         // Any change of week, forward or back, triggers a report. The payload carries the stored
         // week, which is the week the counts belong to.

@@ -91,7 +91,7 @@ namespace AirStar_ISOXML_Konverter {
         bool moveToPrimary = true;
         // The saved position is used only if it overlaps some screen. Otherwise the form is
         // centered on the primary screen, e.g. width 1920 and form width 600 give Left = 660.
-        if (settings.WindowPosition.X != 0 && settings.WindowPosition.Y != 0) {
+        if (settings.WindowPosition.X != 0 || settings.WindowPosition.Y != 0) {
           Rectangle checkPos = new Rectangle(settings.WindowPosition, Size);
           foreach (Screen s in Screen.AllScreens) {
             if (s.Bounds.IntersectsWith(checkPos)) {
@@ -137,6 +137,8 @@ namespace AirStar_ISOXML_Konverter {
         chkA2IGuidancePatterns.Checked = (settings.A2I_GuidancePatters != 0);
         chkA2ILogData.Checked = (settings.A2I_LogData != 0);
         i2aSourceFile = settings.I2A_SourceFile;
+        i2aSourceFilter = settings.I2A_SourceFilter;
+        i2aTargetFilter = settings.I2A_TargetFilter;
         txtI2ASource.Text = i2aSourceFile;
         txtI2ASource.Modified = true;
         i2aTargetDirectory = settings.I2A_TargetDirectory;
