@@ -71,11 +71,12 @@ namespace Mivivel.JalreMex
             catch (Exception ex)
             {
                 log.Error("In: ISOService/InterpolateLinestringPoints :" + ex.ToString());
+                pointsNew = null;
             }
             finally
             {
-			// On an exception the points collected so far are dropped unless they already
-			// outnumber the input, in which case the line is cut short after the last point added.
+			// On an exception the points collected so far are dropped and the input keeps its
+			// points.
 			if (pointsNew != null && lsgIn != null && lsgIn.Point != null)
 			{
                 if (pointsNew.Count > lsgIn.Point.Length)	

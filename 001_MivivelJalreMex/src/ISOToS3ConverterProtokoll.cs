@@ -102,6 +102,11 @@ namespace Mivivel.JalreMex
             m_Files.Add(file, new ProtokollInfo());            
         }
 
+        public void RemoveFile(string file)
+        {
+            m_Files.Remove(file);
+        }
+
         public void SetGuidanceLineCount(string file, int count)
         {
             ProtokollInfo value;

@@ -121,17 +121,14 @@ namespace Mivivel.JalreMex
                     m_CropTypeList = m_isoBusXML.CropType.ToList();
 
                 double prg_part = 0;
-                int prg_current = 0;
+                double prg_current = 0;
                 if ((m_CallbackPrg != 0) && (m_isoBusXML.Task != null) && (m_isoBusXML.Task.Count() > 0))
                 {
                     m_progressBar = new Progress();
                     m_progressBar.prgSetProgressFunction(m_CallbackPrg);
 
-                    // Integer division: 100 / Task.Count() yields an int before it is stored in a
-                    // double, so 3 tasks give 33 per step and the bar ends at 99, while more than
-                    // 100 tasks give 0 and the bar never moves.
-                    prg_part = 100 / m_isoBusXML.Task.Count();
-                    m_progressBar.prgSetProgress(prg_current, 0);
+                    prg_part = 100d / m_isoBusXML.Task.Count();
+                    m_progressBar.prgSetProgress(0, 0);
                 }
 
                 List<string> templatePartfieldList = new List<string>();
@@ -152,8 +149,8 @@ namespace Mivivel.JalreMex
 
                         if (m_progressBar != null)
                         {
-                            prg_current = prg_current + (int)prg_part;
-                            m_progressBar.prgSetProgress(prg_current, 0);
+                            prg_current = prg_current + prg_part;
+                            m_progressBar.prgSetProgress((int)Math.Round(prg_current), 0);
                         }
 
                     }
@@ -680,6 +677,9 @@ namespace Mivivel.JalreMex
             catch (Exception ex)
             {
                 log.Error("In: ISOtoS3Converter/WriteTskToS3 :" + ex.ToString());
+                // A template that could not be written completely is removed and not reported.
+                if (File.Exists(s3File)) File.Delete(s3File);
+                m_ISOtoS3Protokoll.RemoveFile(s3File);
             }
         }
 
@@ -697,10 +697,18 @@ namespace Mivivel.JalreMex
                     && (xCAN.AllocationStamp[0].Position != null))
                 {
                     // The marker type comes from the coded comment reference after its first three
-                    // characters, which must parse as a number 0 to 255, or the conversion throws
-                    // and ends the whole file write.
-                    CreateS3MarkerFromISOPosition(out s3_marker,
-                        Convert.ToByte(xCAN.CodedCommandIdRef.Substring(3)), xCAN.AllocationStamp[0].Position[0], xCAN.FreeCommentText);
+                    // characters, which must parse as a number 0 to 255; an allocation without it
+                    // or without a position makes no marker.
+                    try
+                    {
+                        CreateS3MarkerFromISOPosition(out s3_marker,
+                            Convert.ToByte(xCAN.CodedCommandIdRef.Substring(3)), xCAN.AllocationStamp[0].Position[0], xCAN.FreeCommentText);
+                    }
+                    catch (Exception exc)
+                    {
+                        s3_marker = null;
+                        log.Error("In: ISOtoS3Converter/WriteMarker :" + exc.ToString());
+                    }
                     if (s3_marker != null)
                     {
                         s3_marker.Write(bw, ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8x) != 0));
@@ -722,13 +730,13 @@ namespace Mivivel.JalreMex
             foreach (PLN xPln in tmppfd.Polygon)
             {
                 //Search FieldBoundary
-                if (tmppfd.Polygon[0].PolygonType == PLNA.Partfield)
+                if (xPln.PolygonType == PLNA.Partfield)
                 {
                     #region write field boundaries
-                    if (tmppfd.Polygon[0].Linestring == null) return cntNodesWritten;
-                    for (int i = 0; i < tmppfd.Polygon[0].Linestring.Length; i++)
+                    if (xPln.Linestring == null) return cntNodesWritten;
+                    for (int i = 0; i < xPln.Linestring.Length; i++)
                     {
-                        LSG linestring = tmppfd.Polygon[0].Linestring[i];
+                        LSG linestring = xPln.Linestring[i];
 
                         //close polygon if it is not closed
                         if ((linestring.Point[0].PointEast != linestring.Point[linestring.Point.Length - 1].PointEast)

@@ -87,9 +87,7 @@ namespace Mivivel.JalreMex
 
         public int CopyPointsTo(Dictionary<int, PNT> dictionary, ref PNT pnt_LAST)
         {
-            // pnt_LAST is set to null right before AssignTo dereferences it, so this call fails
-            // whenever it is reached.
-            pnt_LAST = null;
+            // The deltas build on pnt_LAST, the point that the contour's previous record left.
             PNT point = new PNT();
             AssignTo(point, ref pnt_LAST);
             int pntId;

@@ -31,9 +31,9 @@ namespace Mivivel.JalreMex
 
 		public override bool IsValid()
 		{
-			// 4 header + count 1 + ID 1 + two doubles 16 + float 4 = 26 bytes; the constant is 16
-			// (the 26 minus the 10 bytes per point), so each of the further points adds 10 bytes.
-			return (m_bLength == 16 + (10 * m_points1ToN.Count));
+			// 4 header + count 1 + ID 1 + two doubles 16 + float 4 = 26 bytes, and each of the
+			// further points adds 10 bytes.
+			return (m_bLength == 26 + (10 * m_points1ToN.Count));
 		}
 
 		public override void InitWithData(byte bType, BinaryReader br, int nTimeZoneOffset)
@@ -66,8 +66,9 @@ namespace Mivivel.JalreMex
         public bool AssignTo(PNT targetPoint, ref PNT pnt_LAST)
         {
 		    targetPoint.PointType = PNTA.other;
-            targetPoint.PointNorth = pnt_LAST.PointNorth + Convert.ToDecimal(m_dblLatitude0);
-            targetPoint.PointEast = pnt_LAST.PointEast + Convert.ToDecimal(m_dblLongitude0);
+            // The start point is absolute, so the previous point is not needed.
+            targetPoint.PointNorth = Convert.ToDecimal(m_dblLatitude0);
+            targetPoint.PointEast = Convert.ToDecimal(m_dblLongitude0);
             targetPoint.PointUp = Convert.ToInt32(m_fAltitude0);
             targetPoint.PointDesignator = String.Empty;
             pnt_LAST = targetPoint;
@@ -76,8 +77,7 @@ namespace Mivivel.JalreMex
 
         public int CopyPointsTo(Dictionary<int, PNT> dictionary, ref PNT pnt_LAST)
         {
-            // pnt_LAST is set to null right before AssignTo dereferences it, so this call fails
-            // whenever it is reached.
+            // pnt_LAST is cleared and then set again by AssignTo to the absolute start point.
             pnt_LAST = null;
             PNT point = new PNT();
             AssignTo(point, ref pnt_LAST);

@@ -109,7 +109,7 @@ namespace Mivivel.JalreMex
             try
             {
                 log.Info(string.Format("----- {0} Processing file {1} -----", DateTime.Now, Path.GetFileName(sFileName))); 
-                br = new BinaryReader(new FileStream(m_sFileName, FileMode.Open));
+                br = new BinaryReader(new FileStream(m_sFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite));
 
                 //Version aus 1. Record lesen. Dieser ist nicht vom Type S3 Record aber ein String
                 string sText = ReadString(ref br, 64);
@@ -371,6 +371,7 @@ namespace Mivivel.JalreMex
             catch (Exception ex)
             {
                 log.Error("In: S3FileHandler/ReadFromS3File :" + ex.ToString());
+                throw;
             }
             finally
             {
@@ -477,10 +478,11 @@ namespace Mivivel.JalreMex
                 m_sLabelString = string.Empty;
             }
 
-            // limit size of label to 255 chars
-            if (m_sLabelString.Length > Convert.ToInt16(byte.MaxValue))
+            // limit size of label to 228 chars, so that the record length (26 + label +
+            // terminator) still fits its byte
+            if (m_sLabelString.Length > 228)
             {
-                m_sLabelString = m_sLabelString.Substring(0, 255);
+                m_sLabelString = m_sLabelString.Substring(0, 228);
             }
 
             // String muss noch nicht Willkürlich gekürzt werden, da die länge eines

@@ -68,9 +68,8 @@ namespace Mivivel.JalreMex
             this.ToByteList(this.BIN1NavMode);
             this.ToByteList(this.AgeOfDifferential);
             this.ToByteList(this.StdDev);
-            // Reserved is read as UInt32 but written as float. Both take 4 bytes, so the layout is
-            // kept, but the bytes only match for a value of 0.
-            this.ToByteList((float)this.Reserved);
+            // Reserved is written back as the UInt32 it was read as.
+            this.ToByteList(BitConverter.GetBytes(this.Reserved));
             this.ToByteList(this.GDOP);
             this.ToByteList(this.HDOP);
             this.ToByteList(this.Satellites);

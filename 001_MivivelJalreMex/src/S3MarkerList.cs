@@ -82,9 +82,7 @@ namespace Mivivel.JalreMex
         /// <returns>marker record or null if none is found</returns>
         public S3Marker FindNextStartPolygon(int index)
         {
-            // The loop stops before the last element, so a start polygon marker in the final slot
-            // is never returned.
-            for (int i = index; i < this.Count - 1; i++)
+            for (int i = index; i < this.Count; i++)
             {
                 if (this[i].MarkerType == ((System.Byte)MarkerTypeEnum.StartClosedPolygonS3) ||
                     this[i].MarkerType == ((System.Byte)MarkerTypeEnum.StartOpenPolygonS3))
@@ -115,8 +113,7 @@ namespace Mivivel.JalreMex
             {
                 List<S3Marker> PointVertices = new List<S3Marker>();
 
-                // As in FindNextStartPolygon, the last marker in the list is never examined.
-                for(int i = startIndex; i<this.Count - 1;i++)
+                for(int i = startIndex; i<this.Count;i++)
                 {
                     if (this[i].MarkerType == (System.Byte)MarkerTypeEnum.ModelPolygonPoint)
                     {

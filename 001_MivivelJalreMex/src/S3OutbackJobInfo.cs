@@ -41,6 +41,7 @@ namespace Mivivel.JalreMex
         System.String m_sWindDirection;
         System.String m_sTemperature;
         System.String m_sHumidity;
+        bool m_bIsS3;
 
         #endregion Fields
 
@@ -69,7 +70,8 @@ namespace Mivivel.JalreMex
         public string FieldID
         {
             get { return m_sFieldID; }
-            set { m_sFieldID = value; }
+            // The bytes that Write sends are built again with the new field ID.
+            set { m_sFieldID = value; m_ChecksumBytes = new S3OutbackJobInfo(m_bIsS3, m_sFarmID, value, m_sOperatorID, m_sMachineID, m_sOperation, m_sCrop).m_ChecksumBytes; }
         }
 
 		public string OperatorID
@@ -104,6 +106,7 @@ namespace Mivivel.JalreMex
         public S3OutbackJobInfo(bool bIsS3, string sFarmID, string sFieldID, string sOperatorID, string sMachineID, string sOperation, string sCrop)
         {
             m_bFixedLength = 0;// Obviously this record has a fixed length in case of S3 file. Nevertheless we don't want to distinguish between S3 and UTF8.
+            m_bIsS3 = bIsS3;
 
             m_ChecksumBytes = new System.Collections.Generic.List<System.Byte>();
 
@@ -195,7 +198,8 @@ namespace Mivivel.JalreMex
 
         public void Write(BinaryWriter bw)
         {
-            // Like the statistics record, Write relies on bytes built in the full constructor.
+            // Like the statistics record, Write relies on bytes built in the full constructor, or
+            // again by the FieldID setter.
             this.RecalculateChecksum();
             bw.Write(m_ChecksumBytes.ToArray());
         }

@@ -359,14 +359,13 @@ namespace Mivivel.JalreMex
                     {
                         if (jobInfo.DateLastUpdated != string.Empty)
                         {
-                            // Unlike the boundary code, these dates are parsed with the current
-                            // culture, so the same text can read as a different date on other
-                            // systems.
-                            marker.LabelString = string.Format("{0:d}", Convert.ToDateTime(jobInfo.DateLastUpdated));
+                            // As in the boundary code, these dates are parsed with the invariant
+                            // culture.
+                            marker.LabelString = string.Format("{0:d}", Convert.ToDateTime(jobInfo.DateLastUpdated, System.Globalization.CultureInfo.InvariantCulture));
                         }
                         else if (jobInfo.DateStarted != string.Empty)
                         {
-                            marker.LabelString = string.Format("{0:d}", Convert.ToDateTime(jobInfo.DateStarted));
+                            marker.LabelString = string.Format("{0:d}", Convert.ToDateTime(jobInfo.DateStarted, System.Globalization.CultureInfo.InvariantCulture));
                         }
                     }
                     else
@@ -381,9 +380,8 @@ namespace Mivivel.JalreMex
                     point.PointType = PNTA.other;
 
                     // A new start marker throws away a start that has no end yet. A further end
-                    // after a pair overwrites the end of that pair, and because the same
-                    // dictionary goes into the list again, that line shows up twice with the last
-                    // end. Ends with no start before them are ignored.
+                    // after a pair overwrites the end of that pair, whose line is listed once.
+                    // Ends with no start before them are ignored.
                     if (marker.MarkerType == 5)
                     {
                         startEndDict = new Dictionary<byte, PNT>();
@@ -398,9 +396,12 @@ namespace Mivivel.JalreMex
                             {
                                 startEndDict.Remove(6);
                             }
+                            else
+                            {
+                                startEndDictList.Add(startEndDict);
+                            }
 
                             startEndDict.Add(6, point);
-                            startEndDictList.Add(startEndDict);
                         }
                     }
                     else

@@ -86,8 +86,9 @@ namespace Mivivel.JalreMex
             }
             else
             {
-                //The additional trailing zero is 16 Bits. (2 Bytes)
-                maxLabelLength-=2;
+                //The additional trailing zero is 16 Bits. (2 Bytes), and the label keeps an even
+                //byte count, so whole code units.
+                maxLabelLength-=3;
                 labelStringBytes = System.Text.Encoding.Unicode.GetBytes(m_sLabelString);
             }
             if (labelStringBytes.Length > maxLabelLength)

@@ -543,7 +543,7 @@ namespace Mivivel.JalreMex
                         i += 2;
                         isUtf8 = true;
                     }
-                    else if (0xE0 <= b[i + 0] && b[i + 0] <= 0xF0 && 0x80 <= b[i + 1] && b[i + 1] < 0xC0 && 0x80 <= b[i + 2] && b[i + 2] < 0xC0)
+                    else if (0xE0 <= b[i + 0] && b[i + 0] <= 0xEF && 0x80 <= b[i + 1] && b[i + 1] < 0xC0 && 0x80 <= b[i + 2] && b[i + 2] < 0xC0)
                     {
                         i += 3;
                         isUtf8 = true;

@@ -129,16 +129,14 @@ namespace Mivivel.JalreMex
                 CreateLoggingDDIs(bWithSpeed);
                 
                 double progressPerFile = 0;
-                int i = 0;
+                double i = 0;
 
                 if (m_CallbackPrg != 0 && m_S3Files.Count() > 0)
                 {
                     m_progressBar = new Progress();
                     m_progressBar.prgSetProgressFunction(m_CallbackPrg);
-                    // Integer division: with 3 files this is 100 / 3 = 33, so the bar ends at 99;
-                    // with more than 100 files it is 0 and the bar never moves.
-                    progressPerFile = 100 / m_S3Files.Count();
-                    m_progressBar.prgSetProgress(i, 0);
+                    progressPerFile = 100d / m_S3Files.Count();
+                    m_progressBar.prgSetProgress(0, 0);
                 }
                 
                 foreach (var file in m_S3Files)
@@ -151,8 +149,8 @@ namespace Mivivel.JalreMex
                     // Update the progress bar
                     if (m_progressBar != null)
                     {
-                        i = i + (int)progressPerFile;
-                        m_progressBar.prgSetProgress(i, 0);
+                        i = i + progressPerFile;
+                        m_progressBar.prgSetProgress((int)Math.Round(i), 0);
                     }
 
                     S3OutbackFileStatistics fileStatistics = file.Records.GetFileStatistics();
@@ -1011,12 +1009,12 @@ namespace Mivivel.JalreMex
             try
             {
                 int milliseconds = 0;
-                // Despite the name, this first adds up whole seconds and multiplies by 1000 at the
-                // end, so sub-second parts are dropped. Example: 13:05:07.450 gives 47107000.
+                // This first adds up whole seconds, multiplies by 1000 and adds the sub-second
+                // part. Example: 13:05:07.450 gives 47107450.
                 milliseconds = date.Hour * 3600;
                 milliseconds += date.Minute * 60;
                 milliseconds += date.Second;
-                return milliseconds * 1000;
+                return milliseconds * 1000 + date.Millisecond;
             }
             catch (Exception ex)
             {

@@ -97,6 +97,38 @@ namespace Mivivel.JalreMex.Tests
         }
 
         [Fact]
+        public void BoundaryAfterAnotherPolygonAndCodedCommentsAreWritten()
+        {
+            string dir = NewFolder();
+            string taskData = WriteTaskData(dir, Point(52.0, 10.0), Point(52.0, 10.001), Point(52.001, 10.001), Point(52.0, 10.0));
+            var xtd = (IsoBusXml)XMLBasics.fromXMLFile(taskData, typeof(IsoBusXml));
+            var pond = new LSG { LinestringType = LSGA.PolygonExterior, Point = new[] { Point(52.0002, 10.0002), Point(52.0002, 10.0004), Point(52.0004, 10.0004) } };
+            xtd.Partfield[0].Polygon = new[] { new PLN { PolygonType = PLNA.WaterSurface, Linestring = new[] { pond } }, xtd.Partfield[0].Polygon[0] };
+            var stamp = new[] { new ASP { Start = "2024-05-06T08:00:00", Type = 4, Position = new[] { new PTN { PositionNorth = 52.0005m, PositionEast = 10.0005m } } } };
+            xtd.Task[0].CommentAllocation = new[] { new CAN { FreeCommentText = "Notiz", AllocationStamp = stamp }, new CAN { CodedCommandIdRef = "CCT2", FreeCommentText = "Stein", AllocationStamp = stamp } };
+            XMLBasics.toXMLFile(taskData, typeof(IsoBusXml), xtd);
+            string outDir = Directory.CreateDirectory(Path.Combine(dir, "out")).FullName;
+
+            Convert(taskData, outDir);
+
+            var s3 = Read(Path.Combine(outDir, "Spritze_Acker_Sud.tem"));
+            Assert.Equal(new byte[] { 130, 128, 128, 128 }, s3.FieldBoundaryMarker.Select(m => m.MarkerType).ToArray());
+            Assert.Equal("Stein", s3.OtherMarker.Single().LabelString);
+        }
+
+        [Fact]
+        public void TemplateThatFailsHalfwayIsRemovedAndNotReported()
+        {
+            string dir = NewFolder();
+            string taskData = WriteTaskData(dir);   // a boundary ring without points
+
+            string[] fieldsOut = Convert(taskData, dir);
+
+            Assert.Empty(Directory.GetFiles(dir, "*.tem"));
+            Assert.Equal("FileProtokoll:", fieldsOut[0]);
+        }
+
+        [Fact]
         public void ExistingTemplateNameGetsANumberAndDateNamingIsTheFallback()
         {
             string dir = NewFolder();

@@ -133,15 +133,95 @@ namespace Mivivel.JalreMex.Tests
         }
 
         [Fact]
-        public void MissingSourceFileGoesToTheErrorListAndTheOthersConvert()
+        public void MissingOrEmptySourceFileGoesToTheErrorListAndOneStillRecordingConverts()
         {
             string dir = IsoToS3Tests.NewFolder();
             string missing = Path.Combine(dir, "missing.s3");
-            string[] fieldsOut = Convert(missing + "|" + WriteS3File(dir), dir, 0);
+            string empty = Path.Combine(dir, "empty.s3");
+            File.WriteAllBytes(empty, new byte[0]);
+            string source = WriteS3File(dir);
+            string[] fieldsOut;
+            // The guidance system may still hold the file open for writing.
+            using (new FileStream(source, FileMode.Open, FileAccess.ReadWrite, FileShare.Read))
+                fieldsOut = Convert(missing + "|" + empty + "|" + source, dir, 0);
 
-            Assert.Contains("ErrorFiles:" + missing, fieldsOut);
+            Assert.Contains("ErrorFiles:" + missing + "|" + empty, fieldsOut);
             var xtd = (IsoBusXml)XMLBasics.fromXMLFile(Path.Combine(dir, "TASKDATA.XML"), typeof(IsoBusXml));
             Assert.Single(xtd.Task);
+            Assert.Equal("Acker Nord", xtd.Partfield.Single().PartfieldDesignator);
+        }
+
+        /// <summary>
+        /// A file with no positions: unnamed A-B markers take the job's date, a contour is made of
+        /// a node, a compressed node, a segment record and an end node, and the boundary ring ends
+        /// the file.
+        /// </summary>
+        [Fact]
+        public void ContoursDatesAndARingAtTheEndOfTheFileBecomeGuidanceLinesAndBoundary()
+        {
+            string dir = IsoToS3Tests.NewFolder();
+            string file = Path.Combine(dir, "job2.s3");
+            using (var bw = new BinaryWriter(File.Create(file)))
+            {
+                bw.Write(System.Text.Encoding.ASCII.GetBytes("AS3.61\0"));
+                new S3OutbackFileStatistics("3.61").Write(bw);
+                var jobInfo = new MemoryStream();
+                new S3OutbackJobInfo(false, "Hof Ost", "Acker Nord", "Fritz", "Spritze", "Pflanzenschutz", "Weizen").Write(new BinaryWriter(jobInfo));
+                byte[] record = jobInfo.ToArray();
+                System.Text.Encoding.ASCII.GetBytes("05/13/2024").CopyTo(record, 24);   // DateLastUpdated
+                record[3] = (byte)record.Where((b, i) => i != 3).Aggregate(0, (x, b) => x ^ b);
+                bw.Write(record);
+                new S3UnicodeMarker(5, 52.0, 10.0, 0f, "").Write(bw, true);
+                new S3UnicodeMarker(6, 52.001, 10.0, 0f, "").Write(bw, true);
+                new S3ABContourNode(1, 150, 52.0, 10.0, 0f, "Kontur").Write(bw, true, false);
+                new S3ABContourCompressed(1, 151, 0.0001f, 0.0002f, 0).Write(bw);
+                var segment = new List<byte> { 165, 36, 64, 0, 2, 1 };
+                segment.AddRange(BitConverter.GetBytes(52.0003));
+                segment.AddRange(BitConverter.GetBytes(10.0003));
+                segment.AddRange(BitConverter.GetBytes(0f));
+                segment.AddRange(BitConverter.GetBytes(0.0001f));
+                segment.AddRange(BitConverter.GetBytes(0f));
+                segment.AddRange(BitConverter.GetBytes((ushort)20000));
+                segment[3] = (byte)segment.Where((b, i) => i != 3).Aggregate(0, (x, b) => x ^ b);
+                bw.Write(segment.ToArray());
+                new S3ABContourNode(1, 152, 52.001, 10.001, 0f, "").Write(bw, true, false);
+                new S3UnicodeMarker(130, 52.0, 10.0, 0f, "Feld").Write(bw, true);
+                new S3UnicodeMarker(128, 52.0, 10.001, 0f, "").Write(bw, true);
+                new S3UnicodeMarker(128, 52.001, 10.001, 0f, "").Write(bw, true);
+                new S3UnicodeMarker(128, 52.001, 10.0, 0f, "").Write(bw, true);
+            }
+            var culture = System.Globalization.CultureInfo.CurrentCulture;
+            System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            try
+            {
+                Convert(file, dir, 16);
+            }
+            finally
+            {
+                System.Globalization.CultureInfo.CurrentCulture = culture;
+            }
+
+            var pfd = ((IsoBusXml)XMLBasics.fromXMLFile(Path.Combine(dir, "TASKDATA.XML"), typeof(IsoBusXml))).Partfield.Single();
+            Assert.Equal(2, pfd.Linestring.Length);
+            Assert.Equal("Pflanzenschutz 13.05.2024", pfd.Linestring[0].LinestringDesignator);
+            var contour = pfd.Linestring[1].Point;
+            Assert.Equal(new[] { 52.0, 52.0001, 52.0003, 52.0004, 52.001 }, contour.Select(p => Math.Round((double)p.PointNorth, 6)));
+            Assert.Equal(new[] { 10.0, 10.0002, 10.0003, 10.0003, 10.001 }, contour.Select(p => Math.Round((double)p.PointEast, 6)));
+            Assert.Equal(new[] { 10.0m, 10.001m, 10.001m, 10.0m, 10.0m }, pfd.Polygon.Single().Linestring.Single().Point.Select(p => p.PointEast));
+        }
+
+        [Fact]
+        public void JobInfoWritesAFieldIdSetAfterItWasBuilt()
+        {
+            string file = Path.Combine(IsoToS3Tests.NewFolder(), "job.s3");
+            using (var bw = new BinaryWriter(File.Create(file)))
+            {
+                bw.Write(System.Text.Encoding.ASCII.GetBytes("AS3.61\0"));
+                var jobInfo = new S3OutbackJobInfo(false, "Hof Ost", "Acker Nord", "Fritz", "Spritze", "Pflanzenschutz", "Weizen");
+                jobInfo.FieldID = "Acker West";
+                jobInfo.Write(bw);
+            }
+            Assert.Equal("Acker West", IsoToS3Tests.Read(file).Records.GetJobInfo().FieldID);
         }
     }
 }
