@@ -73,7 +73,6 @@ namespace DebugLibrary
 
                 String line = null;
                 int state = 0;
-                using (sr)
                 while ((line = sr.ReadLine()) != null)
                 {
                     if (state == 0)

@@ -173,12 +173,12 @@ namespace DebugLibrary
             request.UserAgent = "curl/7.36.0";
             try
             {
-                using (Stream dataStream = request.GetRequestStream())
-                    dataStream.Write(bytes, 0, bytes.Length);
+                Stream dataStream = request.GetRequestStream();
+                dataStream.Write(bytes, 0, bytes.Length);
+                dataStream.Close();
             }
-            catch (WebException we)
+            catch (WebException)
             {
-                return we;
             }
             HttpWebResponse httpResponse = null;
             try
@@ -194,10 +194,12 @@ namespace DebugLibrary
             object ret = "Fehler";
             try
             {
-                // The whole response is read, however many parts it arrives in.
+                // Only the first 1000 bytes of the response are read, in one Read call.
+                bytes = new byte[1000];
                 Stream response = httpResponse.GetResponseStream();
-                using (var reader = new StreamReader(response, System.Text.Encoding.UTF8))
-                    ret = reader.ReadToEnd();
+                var r = response.Read(bytes, 0, bytes.Length);
+                response.Close();
+                ret = System.Text.Encoding.UTF8.GetString(bytes, 0, r);
                 if (httpResponse is HttpWebResponse && (httpResponse as HttpWebResponse).StatusCode < HttpStatusCode.MultipleChoices)
                 {
                     ret = Newtonsoft.Json.JsonConvert.DeserializeObject<JiraIssue>((string)ret);
