@@ -78,17 +78,17 @@ namespace Mivivel.JalreMex
                 if (!paramIn.ParseValue("AirStarVersion", ref m_AirStarVersion))
                     m_AirStarVersion = "3.61";
 
-                int x = 0;
-                paramIn.ParseValue("WriteFlags", ref x);
+                int writeFlags = 0;
+                paramIn.ParseValue("WriteFlags", ref writeFlags);
                 // The caller passes the flags as a plain integer bit mask; values are combinations
                 // of S3WriteFlags.
-                m_S3WriteFlags = (S3WriteFlags)x;
+                m_S3WriteFlags = (S3WriteFlags)writeFlags;
 
                 // When neither text encoding flag is passed, UTF-8 is assumed, so later marker
                 // writes always see exactly one encoding choice.
-                if ((m_S3WriteFlags & (S3WriteFlags.UnicodeIsUTF16_X | S3WriteFlags.UnicodeIsUTF8x)) == 0)
+                if ((m_S3WriteFlags & (S3WriteFlags.UnicodeIsUTF16 | S3WriteFlags.UnicodeIsUTF8)) == 0)
                 {
-                    m_S3WriteFlags |= S3WriteFlags.UnicodeIsUTF8x;
+                    m_S3WriteFlags |= S3WriteFlags.UnicodeIsUTF8;
                 }
 
                 paramIn.ParseValue("ABContourDistMax_M", ref m_ABContourDistMax_M);
@@ -96,7 +96,6 @@ namespace Mivivel.JalreMex
                 paramIn.ParseValue("UserFormatKey", ref m_UserFormatKey);
 
                 //Read File 
-                m_isoBusXML = new IsoBusXml();
                 // Parsing failure throws into the catch below; the file protocol is still returned
                 // from the finally block, possibly empty.
                 m_isoBusXML = (IsoBusXml)XMLBasics.fromXMLFile(taskData, typeof(IsoBusXml));
@@ -613,7 +612,7 @@ namespace Mivivel.JalreMex
                     System.Reflection.Assembly assembly = System.Reflection.Assembly.GetExecutingAssembly();
                     AssemblyInfo assemblyInfo = new AssemblyInfo(assembly);
 
-                    string writerVersionString = assemblyInfo.Version.ToString();
+                    string writerVersionString = assemblyInfo.Version;
                     if (string.IsNullOrEmpty(writerVersionString))
                     {
                         writerVersionString = "AS3.61";
@@ -683,13 +682,13 @@ namespace Mivivel.JalreMex
             }
         }
 
-        private int WriteMarker(BinaryWriter bw, CAN[] commendAllocations)
+        private int WriteMarker(BinaryWriter bw, CAN[] commentAllocations)
         {
             int cntNodesWritten = 0;  
-            if (commendAllocations == null) return cntNodesWritten;
+            if (commentAllocations == null) return cntNodesWritten;
 
             S3Marker s3_marker = null;
-            foreach (CAN xCAN in commendAllocations)
+            foreach (CAN xCAN in commentAllocations)
             {
                 // Only the first allocation stamp and its first position are used; stamps without
                 // a position are skipped.
@@ -711,7 +710,7 @@ namespace Mivivel.JalreMex
                     }
                     if (s3_marker != null)
                     {
-                        s3_marker.Write(bw, ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8x) != 0));
+                        s3_marker.Write(bw, ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8) != 0));
                     }
                     // Counted even when the marker could not be created and nothing was written.
                     cntNodesWritten ++;
@@ -779,15 +778,15 @@ namespace Mivivel.JalreMex
                                             }
                                         }
 
-                                        CreateS3MarkerFromISOPoint(out s3_marker, 130, xPoint);
+                                        CreateS3MarkerFromISOPoint(out s3_marker, (byte)MarkerTypeEnum.StartClosedPolygonS3, xPoint);
                                         nameIsSet = true;
                                     }
                                     else
                                     {
-                                        CreateS3MarkerFromISOPoint(out s3_marker, 128, xPoint);
+                                        CreateS3MarkerFromISOPoint(out s3_marker, (byte)MarkerTypeEnum.ModelPolygonPoint, xPoint);
                                     }
 
-                                    s3_marker.Write(bw, ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8x) != 0));
+                                    s3_marker.Write(bw, ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8) != 0));
                                 }
                                 if (nameIsSet)
                                 {
@@ -808,15 +807,15 @@ namespace Mivivel.JalreMex
                                     // obstacles are not counted.
                                     if (!nodeTaged)
                                     {
-                                        CreateS3MarkerFromISOPoint(out s3_marker, 131, xPoint);
+                                        CreateS3MarkerFromISOPoint(out s3_marker, (byte)MarkerTypeEnum.StartOpenPolygonS3, xPoint);
                                         nodeTaged = true;
                                     }
                                     else
                                     {
-                                        CreateS3MarkerFromISOPoint(out s3_marker, 128, xPoint);
+                                        CreateS3MarkerFromISOPoint(out s3_marker, (byte)MarkerTypeEnum.ModelPolygonPoint, xPoint);
                                     }
 
-                                    s3_marker.Write(bw, ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8x) != 0));
+                                    s3_marker.Write(bw, ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8) != 0));
                                 }
                             }
                         }
@@ -855,23 +854,23 @@ namespace Mivivel.JalreMex
                     // for B, both labelled with the line name.
                     if (linestring.Point.Count() == 2)
                     {
-                        CreateS3MarkerFromISOPoint(out s3_marker, 5, linestring.Point[0]);
+                        CreateS3MarkerFromISOPoint(out s3_marker, (byte)MarkerTypeEnum.StartPointS3, linestring.Point[0]);
                         if (s3_marker != null)
                         {
                             if (!string.IsNullOrEmpty(linestring.LinestringDesignator))
                             {
                                 s3_marker.LabelString = linestring.LinestringDesignator;
                             }
-                            s3_marker.Write(bw, ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8x) != 0));
+                            s3_marker.Write(bw, ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8) != 0));
 
-                            CreateS3MarkerFromISOPoint(out s3_marker, 6, linestring.Point[1]);
+                            CreateS3MarkerFromISOPoint(out s3_marker, (byte)MarkerTypeEnum.EndPointS3, linestring.Point[1]);
                             if (s3_marker != null)
                             {
                                 if (!string.IsNullOrEmpty(linestring.LinestringDesignator))
                                 {
                                     s3_marker.LabelString = linestring.LinestringDesignator;
                                 }
-                                s3_marker.Write(bw, ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8x) != 0));
+                                s3_marker.Write(bw, ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8) != 0));
 
                                 cntNodesWritten++;
                             }
@@ -897,7 +896,7 @@ namespace Mivivel.JalreMex
                             }
 
                             s3_node.Write(bw,
-                                ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8x) != 0),
+                                ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8) != 0),
                                 ((m_S3WriteFlags & S3WriteFlags.DontEnlargeFirstABContour) == 0));
 
                             // Index of the last point, e.g. 5 points give start 0, middle 1 to 3,
@@ -910,7 +909,7 @@ namespace Mivivel.JalreMex
                                 {
                                     //a enlarge only at the first ABContour
                                     s3_node.Write(bw,
-                                        ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8x) != 0),
+                                        ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8) != 0),
                                         false);
                                 }
                             }
@@ -919,7 +918,7 @@ namespace Mivivel.JalreMex
                             {
                                 //a enlarge only at the first ABContour
                                 s3_node.Write(bw,
-                                    ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8x) != 0),
+                                    ((m_S3WriteFlags & S3WriteFlags.UnicodeIsUTF8) != 0),
                                     false);
 
                                 // The contour ID and count only advance when the end node was
@@ -1041,8 +1040,8 @@ namespace Mivivel.JalreMex
         enum S3WriteFlags
         {
             UseLegacyMarker60 = 0x0001,
-            UnicodeIsUTF8x = 0x0002,
-            UnicodeIsUTF16_X = 0x0004,
+            UnicodeIsUTF8 = 0x0002,
+            UnicodeIsUTF16 = 0x0004,
             DontEnlargeFirstABContour = 0x0008,
             AutoCreateTemplates = 0x0010,
         }

@@ -45,9 +45,9 @@ namespace Mivivel.JalreMex
 								double dblAltitude)
 		{
 			m_bFixedLength = FIXED_LENGTH;
-			m_bStartFlag = 0xA5;
+			m_bStartFlag = STARTFLAG;
 			m_bLength = FIXED_LENGTH;
-			m_bType = 63;
+			m_bType = RECORD_TYPE_CONTOUR_COMPRESSED;
 			m_bChecksum = 0;			// We calculate this when we write it out.
 
 			m_bContourID = bContourID;
@@ -97,12 +97,12 @@ namespace Mivivel.JalreMex
                     {
                         // Start and end nodes get fixed keys 150 and 152; a second A or B node in
                         // the same dictionary makes Add throw.
-                        pntId = 150;
+                        pntId = (int)NodeTypeEnum.A_StartingPointS3;
                         break;
                     }
                 case NodeTypeEnum.B_EndingPointS3:
                     {
-                        pntId = 152;
+                        pntId = (int)NodeTypeEnum.B_EndingPointS3;
                         break;
                     }
                 default:

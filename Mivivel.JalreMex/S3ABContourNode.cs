@@ -80,8 +80,8 @@ namespace Mivivel.JalreMex
         {
             m_bFixedLength = 0;
 
-            m_bStartFlag = 165;
-            m_bType = 62;
+            m_bStartFlag = STARTFLAG;
+            m_bType = RECORD_TYPE;
             m_bChecksum = 0;
 
             m_bContourID = bContourID;
@@ -158,10 +158,10 @@ namespace Mivivel.JalreMex
                       pntType = -dictionary.Count;
                     break;
                 case NodeTypeEnum.A_StartingPointS3:
-                    pntType = 150;
+                    pntType = (int)NodeTypeEnum.A_StartingPointS3;
                     break;
                 case NodeTypeEnum.B_EndingPointS3:
-                    pntType = 152;
+                    pntType = (int)NodeTypeEnum.B_EndingPointS3;
                       break;
                 default:
                       pntType = -dictionary.Count;
@@ -182,8 +182,8 @@ namespace Mivivel.JalreMex
 
         public void Write(System.IO.BinaryWriter bw, System.Boolean unicodeIsUTF8, System.Boolean enlargeTo250)
         {
-            m_bStartFlag = 165;
-            m_bType = 62;
+            m_bStartFlag = STARTFLAG;
+            m_bType = RECORD_TYPE;
 
             if (null == m_sNoteString)
                 m_sNoteString = string.Empty; // cmt is empty

@@ -49,7 +49,7 @@ namespace Mivivel.JalreMex
             ToByteList(m_bFixedLength);
             // Type 209 and length 115 are written from constants, whatever was read into this
             // instance.
-            ToByteList((byte)209);
+            ToByteList(RECORD_TYPE_CFF_GUID);
             ToByteList(m_bChecksum);
             ToByteList(ClientGUID, 37, true, Encoding.UTF8);
             ToByteList(FarmGUID, 37, true, Encoding.UTF8);

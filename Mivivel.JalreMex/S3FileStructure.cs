@@ -149,7 +149,7 @@ namespace Mivivel.JalreMex
                         int nextByte = br.BaseStream.PeekByte();
                         // A negative peek means end of stream. The last record in the file
                         // therefore always counts as followed by a start flag.
-                        if (nextByte < 0 || nextByte == 165)
+                        if (nextByte < 0 || nextByte == S3RecordBase.STARTFLAG)
                         {
                             foundStartFlag = true;
                         }
@@ -199,7 +199,7 @@ namespace Mivivel.JalreMex
                         int nextByte;
                         while (br.BaseStream.TryReadByte(out nextByte))
                         {
-                            if (nextByte == 165)
+                            if (nextByte == S3RecordBase.STARTFLAG)
                             {
                                 // The 165 byte is stepped back so that the next loop pass reads it
                                 // as the start flag of the next record.
@@ -227,10 +227,10 @@ namespace Mivivel.JalreMex
                         // Markers, positions and contour records are then ignored until the next
                         // log record. Other types, including 209, 201/202 and job notes, are still
                         // collected while skipping.
-                        if (rec.RecordType == 209)
+                        if (rec.RecordType == S3Record.RECORD_TYPE_CFF_GUID)
                         {
-                            S3ClientFarmFieldGUIDs but = (S3ClientFarmFieldGUIDs)rec;
-                            if (but.ClientGUID == sADatasetGUID)
+                            S3ClientFarmFieldGUIDs guids = (S3ClientFarmFieldGUIDs)rec;
+                            if (guids.ClientGUID == sADatasetGUID)
                             {
                                 if (bIgnoreTemIntroIfDatasetMatches)
                                     ignoringTemIntro = true;
@@ -239,13 +239,13 @@ namespace Mivivel.JalreMex
                         else if (rec is S3Marker && !ignoringTemIntro)
                         {
                             S3Marker mark = (S3Marker)rec;
-                            if (mark.MarkerType == 130 || mark.MarkerType == 131
-                                || mark.MarkerType == 128)
+                            if (mark.MarkerType == (byte)MarkerTypeEnum.StartClosedPolygonS3 || mark.MarkerType == (byte)MarkerTypeEnum.StartOpenPolygonS3
+                                || mark.MarkerType == (byte)MarkerTypeEnum.ModelPolygonPoint)
                             {
                                 // An unnamed 130 boundary is labelled with the time of the last
                                 // position read so far. Before any position it gets an empty
                                 // label.
-                                if (mark.MarkerType == 130 && String.IsNullOrEmpty(mark.LabelString))
+                                if (mark.MarkerType == (byte)MarkerTypeEnum.StartClosedPolygonS3 && String.IsNullOrEmpty(mark.LabelString))
                                 {
                                     if (m_Positions.Count > 0)
                                         mark.LabelString = string.Format("{0:G}", m_Positions.Last().TimeOfPosition);
@@ -255,9 +255,9 @@ namespace Mivivel.JalreMex
 
                                 m_FieldBoundaryRecords.Add(mark);
                             }
-                            else if ( (mark.MarkerType == 5)
-                                    || (mark.MarkerType == 6)
-                                    || (mark.MarkerType == 7) )
+                            else if ( (mark.MarkerType == (byte)MarkerTypeEnum.StartPointS3)
+                                    || (mark.MarkerType == (byte)MarkerTypeEnum.EndPointS3)
+                                    || (mark.MarkerType == (byte)MarkerTypeEnum.ContinousTag1PointS3) )
                             {                                
                                 if (String.IsNullOrEmpty(mark.LabelString))
                                 {
@@ -296,11 +296,11 @@ namespace Mivivel.JalreMex
                                 }
                             }
                         }
-                        else if (rec.RecordType == 2 && !ignoringTemIntro)
+                        else if (rec.RecordType == S3PositionCompressed.RECORD_TYPE && !ignoringTemIntro)
                         {
                             m_Positions.Add((S3PositionBase)rec);
                         }
-                        else if (rec.RecordType == 1 && !ignoringTemIntro)
+                        else if (rec.RecordType == S3Position.RECORD_TYPE && !ignoringTemIntro)
                         {
                             S3Position position = (S3Position)rec;
                             if (position.Speed > 0)
@@ -309,18 +309,18 @@ namespace Mivivel.JalreMex
                             }
                             m_Positions.Add(position);
                         }
-                        else if (rec.RecordType == 201 || rec.RecordType == 202)
+                        else if (rec.RecordType == S3OutbackFileStatistics.RECORD_TYPE || rec.RecordType == S3OutbackJobInfo.RECORD_TYPE)
                         {
                             m_records.Add(rec);
                             // Zeitzonendefinition auslesen
-                            if (rec.RecordType == 201)
+                            if (rec.RecordType == S3OutbackFileStatistics.RECORD_TYPE)
                             {
                                 S3OutbackFileStatistics record = rec as S3OutbackFileStatistics;
                                 if (record != null)
                                     m_nTimeZoneOffset = record.TimeZoneOffset;
                             }
                         }
-                        else if (rec is S3ABContourNode || rec.RecordType == 63 || rec.RecordType == 64)
+                        else if (rec is S3ABContourNode || rec.RecordType == S3Record.RECORD_TYPE_CONTOUR_COMPRESSED || rec.RecordType == S3Record.RECORD_TYPE_CONTOUR_SEGMENT)
                         {
                             if (!ignoringTemIntro)
                                 m_ContourLineRecords.Add(rec);
@@ -457,8 +457,8 @@ namespace Mivivel.JalreMex
             // da diese variabel ist.
             m_bFixedLength = 0;
 
-            m_bStartFlag = 165; //OutbackEngine-HD-2.4-2.6 Kap.5.2.4
-            m_bType = 60; //OutbackEngine-HD-2.4-2.6 Kap. 5.3.2.1 Tabelle 5.4
+            m_bStartFlag = STARTFLAG; //OutbackEngine-HD-2.4-2.6 Kap.5.2.4
+            m_bType = RECORD_TYPE; //OutbackEngine-HD-2.4-2.6 Kap. 5.3.2.1 Tabelle 5.4
             m_bChecksum = 0; // Wird beim Schreiben automatisch berechnet
             m_bMarkerType = bMarkerType;
             m_dblLatitude = dblLatitude;
@@ -712,7 +712,7 @@ namespace Mivivel.JalreMex
 
             ToByteList(StartFlag);
             ToByteList(m_bFixedLength);
-            ToByteList((byte)204);
+            ToByteList(RECORD_TYPE);
             ToByteList(m_bChecksum);
             // The notes are padded or cut to exactly 97 chars so the record matches the fixed
             // length of 101.
@@ -773,7 +773,7 @@ namespace Mivivel.JalreMex
 
             ToByteList(StartFlag);
             ToByteList(FIXED_LENGTH);
-            ToByteList((byte)203);
+            ToByteList(RECORD_TYPE);
             ToByteList(m_bChecksum);
             ToByteList(m_bStartMarkNo);
             ToByteList(m_bEndMarkNo);

@@ -59,9 +59,9 @@ namespace Mivivel.JalreMex
         {
             m_bFixedLength = FIXED_LENGTH;
 
-            m_bStartFlag = 165;
+            m_bStartFlag = STARTFLAG;
             m_bLength = FIXED_LENGTH;
-            m_bType = 208;
+            m_bType = RECORD_TYPE;
             m_bChecksum = 0;
 
             m_SetDoubleMembersToNan();

@@ -136,7 +136,7 @@ namespace Mivivel.JalreMex
             }
             catch (Exception e)
             {
-                log.Error("In: S3MarkerList/Methodenname :" + e.ToString());
+                log.Error("In: S3MarkerList/GetFollowedPolygonVertex :" + e.ToString());
                 return null;
             }
         }

@@ -103,9 +103,9 @@ namespace Mivivel.JalreMex
             m_bFixedLength = FIXED_LENGTH;
             m_ChecksumBytes = new System.Collections.Generic.List<System.Byte>();
 
-            m_bStartFlag = 165;
+            m_bStartFlag = STARTFLAG;
             m_bLength = FIXED_LENGTH;
-            m_bType = 201;
+            m_bType = RECORD_TYPE;
             m_bChecksum = 0;
 
             this.ToByteList(this.StartFlag);

@@ -110,13 +110,13 @@ namespace Mivivel.JalreMex
 
             m_ChecksumBytes = new System.Collections.Generic.List<System.Byte>();
 
-            m_bStartFlag = 165;
+            m_bStartFlag = STARTFLAG;
             // The length is 4 + 5 + 15 + 15 + 6 × 25 + 10 + 4 + 9 + 6 = 218 (0xDA), which is one
             // of the two lengths IsValid accepts.
             m_bLength = (System.Byte)(4 + JOBID_LENGTH + DATESTARTED_LENGTH + DATELASTUPDATED_LENGTH +
                 FARMID_LENGTH + FIELDID_LENGTH + OPERATORID_LENGTH + MACHINEID_LENGTH + OPERATION_LENGTH + CROP_LENGTH +
                 WINDSPEED_LENGTH + WINDDIRECTION_LENGTH + TEMPERATURE_LENGTH + HUMIDITY_LENGTH);
-            m_bType = 202;
+            m_bType = RECORD_TYPE;
             m_bChecksum = 0;
 
             m_sFarmID = sFarmID;

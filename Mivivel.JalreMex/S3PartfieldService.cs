@@ -194,7 +194,7 @@ namespace Mivivel.JalreMex
                         // Marker type 130 starts an outer boundary (inclusion polygon) and only
                         // outer boundaries take over the marker label. Every other start type is
                         // treated as an inner ring (exclusion polygon).
-                        if (startMarker.MarkerType == 130)
+                        if (startMarker.MarkerType == (byte)MarkerTypeEnum.StartClosedPolygonS3)
                         {
                             fieldLineString.LinestringDesignator = startMarker.LabelString;
                             fieldLineString.LinestringType = LSGA.PolygonExterior;
@@ -382,12 +382,12 @@ namespace Mivivel.JalreMex
                     // A new start marker throws away a start that has no end yet. A further end
                     // after a pair overwrites the end of that pair, whose line is listed once.
                     // Ends with no start before them are ignored.
-                    if (marker.MarkerType == 5)
+                    if (marker.MarkerType == (byte)MarkerTypeEnum.StartPointS3)
                     {
                         startEndDict = new Dictionary<byte, PNT>();
                         startEndDict.Add(5, point);
                     }
-                    else if (marker.MarkerType == 6)
+                    else if (marker.MarkerType == (byte)MarkerTypeEnum.EndPointS3)
                     {
                         if (startEndDict != null)
                         {
@@ -523,7 +523,7 @@ namespace Mivivel.JalreMex
 
                                 // Key 150 holds the contour's A point. A repeated starting point
                                 // updates that point in place instead of adding another.
-                                if (ext.PointsDictionary.TryGetValue(150, out PNT abStart) == true)
+                                if (ext.PointsDictionary.TryGetValue((int)NodeTypeEnum.A_StartingPointS3, out PNT abStart) == true)
                                 {
 
                                     rec.AssignTo(abStart, ref newEdgePoint);

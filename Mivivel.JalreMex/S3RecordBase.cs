@@ -226,10 +226,10 @@ namespace Mivivel.JalreMex
                 case S3GPSStatusExtended.RECORD_TYPE:
                     r = new S3GPSStatusExtended();
                     break;
-                case 34:
+                case S3Record.RECORD_TYPE_TARGET_APPLICATION_RATES:
                     r = new S3TargetApplicationRates();
                     break;
-                case 36:
+                case S3Record.RECORD_TYPE_APPLIED_RATES:
                     r = new S3AppliedRates();
                     break;
                 case S3Compass.RECORD_TYPE:
@@ -244,10 +244,10 @@ namespace Mivivel.JalreMex
                 case S3ABContourNode.RECORD_TYPE:
                     r = new S3ABContourNode();
                     break;
-                case 63:
+                case S3Record.RECORD_TYPE_CONTOUR_COMPRESSED:
                     r = new S3ABContourCompressed();
                     break;
-                case 64:
+                case S3Record.RECORD_TYPE_CONTOUR_SEGMENT:
                     r = new S3ABContourSegments();
                     break;
                 case S3TotalBoundaryArea.RECORD_TYPE:
@@ -280,7 +280,7 @@ namespace Mivivel.JalreMex
                 case S3JobFilter.RECORD_TYPE:
                     r = new S3JobFilter();
                     break;
-                case 209:
+                case S3Record.RECORD_TYPE_CFF_GUID:
                     r = new S3ClientFarmFieldGUIDs();
                     break;
                 default:

@@ -50,9 +50,9 @@ namespace Mivivel.JalreMex
         public S3OutbackFileStatistics GetFileStatistics()
         {
             S3Record ret = Find(m => m.RecordType == (byte)RecordTypeEnum.S3FileStatistics);
-            S3OutbackFileStatistics ext2 = ret as S3OutbackFileStatistics;
+            S3OutbackFileStatistics fileStatistics = ret as S3OutbackFileStatistics;
 
-            return ext2;
+            return fileStatistics;
         }
         public bool Contains(byte type)
         {

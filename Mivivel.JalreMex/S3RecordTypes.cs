@@ -58,13 +58,13 @@ namespace Mivivel.JalreMex
             : base(bMarkerType, dblLatitude, dblLongitude, fAltitude, sLabelString)
         {
             m_bFixedLength = 0;
-            m_bType = 61;
+            m_bType = RECORD_TYPE;
         }
 
         public override void Write(BinaryWriter bw, bool unicodeIsUTF8)
         {
-            m_bStartFlag = 165;
-            m_bType = 61;
+            m_bStartFlag = STARTFLAG;
+            m_bType = RECORD_TYPE;
             if(m_sLabelString == null)
                 m_sLabelString = string.Empty;
             

@@ -377,7 +377,7 @@ namespace Mivivel.JalreMex
                     // Detect if the data at the end might indicate that this text might be UTF16 formated, because there are zeros inside the data other then the terminating zero
                     if (data[dataLength - 1] == 0)
                     {
-                        Encoding unused = detectTextEncoding(data, out jobString);
+                        detectTextEncoding(data, out jobString);
                     }
                 }
             }
@@ -408,7 +408,7 @@ namespace Mivivel.JalreMex
             return result;
         }
 
-        public static byte[] StringToByteArray_X(string str)
+        public static byte[] StringToByteArray(string str)
         {
             // Converts a string into a byte array assuming the CharSet ISO8859-1
             System.Text.ASCIIEncoding encoding = new System.Text.ASCIIEncoding();
@@ -469,7 +469,7 @@ namespace Mivivel.JalreMex
             }
 
             string text2;
-            Encoding e = detectTextEncoding_X(b, out text2, 1000);
+            Encoding e = detectTextEncoding(b, out text2, 1000);
 
             int ix = text2.IndexOf('\0'); //the termination might be something other then \0, look for it
             if (ix >= 0)
@@ -486,7 +486,7 @@ namespace Mivivel.JalreMex
         /// otherwise falls back to Encoding.Default. taster limits the scan; 0 means the whole
         /// array.
         /// </summary>
-        private static Encoding detectTextEncoding_X(byte[] /*IN*/ b, out string text, int taster /* look only at the first <taster> uint8 s */)
+        private static Encoding detectTextEncoding(byte[] /*IN*/ b, out string text, int taster /* look only at the first <taster> uint8 s */)
         {
             if (b.Length >= 4 && b[0] == 0 && b[1] == 0 && b[2] == 0xFE && b[3] == 0xFF)
             {

@@ -173,9 +173,9 @@ namespace Mivivel.JalreMex
                 double dblSpeed, double dblTrack, byte bFlag)
         {
             m_bFixedLength = FIXED_LENGTH;
-            m_bStartFlag = 0xA5;
+            m_bStartFlag = STARTFLAG;
             m_bLength = FIXED_LENGTH;
-            m_bType = 0x01;
+            m_bType = RECORD_TYPE;
             m_bChecksum = 0;
 
             m_dtTimeOfPosition = dtTimeOfPosition;
@@ -238,9 +238,9 @@ namespace Mivivel.JalreMex
                 double dblTrack, byte bFlag)
         {
             m_bFixedLength = FIXED_LENGTH;
-            m_bStartFlag = 0xA5;
+            m_bStartFlag = STARTFLAG;
             m_bLength = m_bFixedLength;
-            m_bType = 0x02;
+            m_bType = RECORD_TYPE;
             m_bChecksum = 0;
 
             m_dtTimeOfPosition = dtTimeOfPosition;

@@ -51,7 +51,7 @@ namespace Mivivel.JalreMex
         List<TSK> m_Tasks;
         List<PFD> m_Partfields;
         List<CTP> m_CropType;
-        List<CCT> m_CodedCommends;
+        List<CCT> m_CodedComments;
 
         S3toISOConverterProtokoll m_S3toIsoProtokoll = new S3toISOConverterProtokoll();
         S3CodedCommentFactory m_CodedCommentFactory = new S3CodedCommentFactory();
@@ -523,7 +523,6 @@ namespace Mivivel.JalreMex
                 tmpOtp = new OTP();
                 tmpOtp.CulturePracticeIdRef = tmpCpc.CulturePracticeID;
                 tmpTsk.OperTechPractise = new OTP[1];
-                tmpTsk.OperTechPractise[0] = new OTP();
                 tmpTsk.OperTechPractise[0] = tmpOtp;
             }
             catch(Exception ex)
@@ -550,7 +549,7 @@ namespace Mivivel.JalreMex
                     commentRef = CreateOrGetCodedComment(m.MarkerType);
                     if (commentRef != null)
                     {
-                        tmpTsk.CommentAllocation[i].CodedCommandIdRef = CreateOrGetCodedComment(m.MarkerType).CodedCommentId;
+                        tmpTsk.CommentAllocation[i].CodedCommandIdRef = commentRef.CodedCommentId;
                     }
                     tmpTsk.CommentAllocation[i].FreeCommentText = Mivivel.Iso.IsoLib.TrimToIsoStringLength(m.LabelString, tmpTsk.CommentAllocation[i].FreeCommentTextLength);
 
@@ -580,29 +579,29 @@ namespace Mivivel.JalreMex
         /// <summary>
         /// Searches for existing CCTs, if theris none a new CCT is created and added to the Outputlist.
         /// </summary>
-        /// <param name="p"></param>
+        /// <param name="markerType"></param>
         /// <returns></returns>
-        private CCT CreateOrGetCodedComment(byte p)
+        private CCT CreateOrGetCodedComment(byte markerType)
         {
             CCT result = null;
 
             try
             { 
-                if (m_CodedCommends == null)
+                if (m_CodedComments == null)
                 {
-                    m_CodedCommends = new List<CCT>();
+                    m_CodedComments = new List<CCT>();
                 }
 
                 // Coded comments are looked up by the ID "CCT" + marker type. This only finds
                 // earlier entries if the factory makes the same ID.
-                CCT tmpCct = m_CodedCommends.Find(cct => cct.CodedCommentId == "CCT"+p.ToString());
+                CCT tmpCct = m_CodedComments.Find(cct => cct.CodedCommentId == "CCT"+markerType.ToString());
 
                 if (tmpCct == null)
                 {
-                    tmpCct = m_CodedCommentFactory.CreateCodedComment(p);
+                    tmpCct = m_CodedCommentFactory.CreateCodedComment(markerType);
                     if (tmpCct != null)
                     {
-                        m_CodedCommends.Add(tmpCct);
+                        m_CodedComments.Add(tmpCct);
                     }
                 }
 
@@ -610,7 +609,7 @@ namespace Mivivel.JalreMex
             }
             catch (Exception ex)
             {
-                log.Error("In: S3toISOConverter/Methodenname :" + ex.ToString());
+                log.Error("In: S3toISOConverter/CreateOrGetCodedComment :" + ex.ToString());
                 return result;
             }
         }
@@ -760,14 +759,14 @@ namespace Mivivel.JalreMex
 
         private void WriteBinFile(string destinationDirectory, S3PositionList posList, out string binFile, out long sampleErrorCounter)
         {
-            TlgBinWriter TlgBinWriter = null;
+            TlgBinWriter tlgBinWriter = null;
             sampleErrorCounter = 0;
             binFile = string.Empty;
 
             try
             {
                 binFile = destinationDirectory + @"\" + GenerateFileName(m_FileCount, ".bin");
-                TlgBinWriter = new TlgBinWriter(binFile);
+                tlgBinWriter = new TlgBinWriter(binFile);
 
 
                 TLGBinReader.TLG_Struct TLGStruct = new TLGBinReader.TLG_Struct();
@@ -799,7 +798,7 @@ namespace Mivivel.JalreMex
 
                     // Only records of type 1 that are real S3Position objects carry SpeedE006, so
                     // other records log just the two flag values.
-                    if (pos.RecordType == 1 && iRelSpeed >= 0)
+                    if (pos.RecordType == S3Position.RECORD_TYPE && iRelSpeed >= 0)
                     {
                         var s3Pos = pos as S3Position;
 
@@ -828,7 +827,7 @@ namespace Mivivel.JalreMex
 
                     // A failed sample is counted and skipped rather than aborting, and the count
                     // goes to the file report.
-                    if (!TlgBinWriter.Write(TLGStruct))
+                    if (!tlgBinWriter.Write(TLGStruct))
                     {
                         sampleErrorCounter++;
                     }
@@ -845,9 +844,9 @@ namespace Mivivel.JalreMex
             {
                 // Done is called even after an exception, so whatever part of the bin file was
                 // written gets finalised.
-                if (TlgBinWriter != null)
+                if (tlgBinWriter != null)
                 {
-                    TlgBinWriter.Done();
+                    tlgBinWriter.Done();
                 }
             }
         }
@@ -926,9 +925,9 @@ namespace Mivivel.JalreMex
             {
                 m_isoBusXML.CropType = m_CropType.ToArray();
             }
-            if (m_CodedCommends != null)
+            if (m_CodedComments != null)
             {
-                m_isoBusXML.CodedComment = m_CodedCommends.ToArray();
+                m_isoBusXML.CodedComment = m_CodedComments.ToArray();
             }
         }
 
