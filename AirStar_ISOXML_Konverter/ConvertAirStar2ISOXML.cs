@@ -74,36 +74,36 @@ namespace AirStar_ISOXML_Konverter
                     // Bit field
                     // bit 3 	do not read boundaries
                     // bit 4 	do not write log data
-                    int InitReadFlags = (0);
+                    int readFlags = (0);
                     // do not read gp pattern
                     if (!guidancePatterns)
                     {
                         // Each disabled option sets one "do not read" bit: guidance patterns bit 2
                         // = 4, boundaries bit 3 = 8, log data bit 4 = 16. With all three disabled
                         // the value is 28; with all enabled it is 0.
-                        InitReadFlags |= (1 << 2);
+                        readFlags |= (1 << 2);
                     }
                     // do not read boundaries
                     if (!boundaries)
                     {
-                        InitReadFlags |= (1 << 3);
+                        readFlags |= (1 << 3);
                     }
                     // do not read log data
                     if (!logData)
                     {
-                        InitReadFlags |= (1 << 4);
+                        readFlags |= (1 << 4);
                     }
-                    rs3Source.SetValue("ReadFlags", InitReadFlags.ToString());
+                    rs3Source.SetValue("ReadFlags", readFlags.ToString());
 
                     // The converter receives fixed-size arrays of 10 source and 15 target fields,
                     // so the parameters set above must fit into them.
-                    String[] sourceArrayFiled = new string[10];
-                    rs3Source.CopyToArray(ref sourceArrayFiled, ":");
+                    String[] sourceArrayFields = new string[10];
+                    rs3Source.CopyToArray(ref sourceArrayFields, ":");
 
                     String[] targetArrayFields = new string[15];
                     rs3Target.CopyToArray(ref targetArrayFields, ":");
 
-                    conv.DoConvert(sourceArrayFiled, targetArrayFields);
+                    conv.DoConvert(sourceArrayFields, targetArrayFields);
 
                     // Check if tasks file is near target file
                     FileInfo taskInfo = Extensions.SaveFileInfo(Path.Combine(targetDir, "TASKDATA.XML"));

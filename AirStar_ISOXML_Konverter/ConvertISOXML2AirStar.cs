@@ -174,17 +174,17 @@ namespace AirStar_ISOXML_Konverter
                     rs3Source.SetValue("AirStarVersion", settingAirStarVersion);
 
                     // Fill source array
-                    String[] sourceArrayFiled = new string[10];
+                    String[] sourceArrayFields = new string[10];
                     // Fixed-size arrays of 10 source and 15 target fields; the parameters set
                     // above must fit into them.
-                    rs3Source.CopyToArray(ref sourceArrayFiled, ":");
+                    rs3Source.CopyToArray(ref sourceArrayFields, ":");
 
                     // Fill target array, not applicapable here
                     String[] targetArrayFields = new string[15];
                     rs3Target.CopyToArray(ref targetArrayFields, ":");
 
                     // Do conversion
-                    conv.DoConvert(sourceArrayFiled, targetArrayFields);
+                    conv.DoConvert(sourceArrayFields, targetArrayFields);
 
                     // Get files from temp conversion folder
                     outputFiles = Directory.GetFiles(tempDirectory, "*.*");

@@ -538,7 +538,6 @@ namespace AirStar_ISOXML_Konverter {
         return 0;
       }
       int fileCount = 0;
-      int folderCount = 0;
       for (int i = 0; i < files.Count; i++) {
         var fi = Extensions.SaveFileInfo(files[i]);
         if (fi != null && fi.Exists) {
@@ -546,7 +545,6 @@ namespace AirStar_ISOXML_Konverter {
           totalSize += fi.Length;
           continue;
         }
-        folderCount++;
         if (modify) {
           files.RemoveAt(i);
           i--;
