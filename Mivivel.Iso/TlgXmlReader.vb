@@ -132,8 +132,7 @@ Friend Class TlgXmlReader
                 With m_adlv(m_cDlv)
                     If dlvTmp.DataLogDDI.Length > 0 Then
                         ' DDI text is hex, e.g. "E006" gives 57350; an empty DDI becomes 0.
-                        Dim wDdi As UInt16 = Convert.ToUInt16(dlvTmp.DataLogDDI, 16)
-                        .wProcessDataDDI = CType(wDdi, UInt16)
+                        .wProcessDataDDI = Convert.ToUInt16(dlvTmp.DataLogDDI, 16)
                     Else
                         .wProcessDataDDI = 0
                     End If
@@ -154,7 +153,7 @@ Friend Class TlgXmlReader
         ' The PGN translation runs only when at least one value was read.
         If nRet > 0 Then
             ' Translate user configured PGN extraction
-            Dim nTrans As Integer = m_TranslatePGNValues()
+            m_TranslatePGNValues()
         End If
 
         Return nRet

@@ -47,7 +47,7 @@ Public Class TLGBinScanner
                 pa = XReader.PositionAttributes
             End If
             Dim eFlags As TLGBinReader.TlgReaderFlags
-            eFlags = CType(98, TLGBinReader.TlgReaderFlags)
+            eFlags = TLGBinReader.TlgReaderFlags.trfRsUsePtnAttributes Or TLGBinReader.TlgReaderFlags.trfAllowDateMismatch Or TLGBinReader.TlgReaderFlags.trfDebugLog
             Dim Reader As New TlgBinReaderValid(sBinFile, eFlags, nCount, pa)
             Dim tlgPtn As TLGBinReader.TLG_Struct = Nothing
             Dim ptnTLG As PTN = Nothing

@@ -6,7 +6,6 @@ Imports System.Xml
 Imports System.Xml.Schema
 Imports System.Xml.Serialization
 
-Imports BasicComponents
 Imports Microsoft.VisualBasic
 
 Namespace Xml
