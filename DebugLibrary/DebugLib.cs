@@ -140,7 +140,7 @@ namespace DebugLibrary
             {
                 // With WMI available, the environment is the registry product name followed by the
                 // version number.
-                jira.environment = string.Join(" ", (String)Microsoft.Win32.Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion", "ProductName", "").ToString(), osVer);
+                jira.environment = string.Join(" ", Microsoft.Win32.Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion", "ProductName", "").ToString(), osVer);
             }
             else
             {
@@ -200,7 +200,7 @@ namespace DebugLibrary
                 var r = response.Read(bytes, 0, bytes.Length);
                 response.Close();
                 ret = System.Text.Encoding.UTF8.GetString(bytes, 0, r);
-                if (httpResponse is HttpWebResponse && (httpResponse as HttpWebResponse).StatusCode < HttpStatusCode.MultipleChoices)
+                if (httpResponse is HttpWebResponse && httpResponse.StatusCode < HttpStatusCode.MultipleChoices)
                 {
                     ret = Newtonsoft.Json.JsonConvert.DeserializeObject<JiraIssue>((string)ret);
                     // The entry is marked as sent and the whole log rewritten only after a 2xx
