@@ -385,23 +385,23 @@ namespace Mivivel.JalreMex
                     if (marker.MarkerType == (byte)MarkerTypeEnum.StartPointS3)
                     {
                         startEndDict = new Dictionary<byte, PNT>();
-                        startEndDict.Add(5, point);
+                        startEndDict.Add((byte)MarkerTypeEnum.StartPointS3, point);
                     }
                     else if (marker.MarkerType == (byte)MarkerTypeEnum.EndPointS3)
                     {
                         if (startEndDict != null)
                         {
-                            startEndDict.TryGetValue(6, out PNT tmpEndPoint);
+                            startEndDict.TryGetValue((byte)MarkerTypeEnum.EndPointS3, out PNT tmpEndPoint);
                             if (tmpEndPoint != null)
                             {
-                                startEndDict.Remove(6);
+                                startEndDict.Remove((byte)MarkerTypeEnum.EndPointS3);
                             }
                             else
                             {
                                 startEndDictList.Add(startEndDict);
                             }
 
-                            startEndDict.Add(6, point);
+                            startEndDict.Add((byte)MarkerTypeEnum.EndPointS3, point);
                         }
                     }
                     else
@@ -416,8 +416,8 @@ namespace Mivivel.JalreMex
                 {
                     LSG lsg = new LSG();
                     lsg.Point = new PNT[2];
-                    lsg.Point[0] = dict[5];
-                    lsg.Point[1] = dict[6];
+                    lsg.Point[0] = dict[(byte)MarkerTypeEnum.StartPointS3];
+                    lsg.Point[1] = dict[(byte)MarkerTypeEnum.EndPointS3];
                     lsg.LinestringType = LSGA.GuidancePath;
 
                     // A designator with at least two letters is kept as it is. Otherwise, like a
